@@ -15,6 +15,6 @@ Public Class CCOMHelper
 
     Public Shared Function ValidateObject(ByVal x As Object) As Boolean
         If IsNothing(x) Then Return False
-        Return System.Runtime.InteropServices.Marshal.IsComObject(x)
+        Return True
     End Function
 End Class

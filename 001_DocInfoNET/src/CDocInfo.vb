@@ -1,5 +1,3 @@
-Imports DocInfoNET.IDocInfo
-
 ''' <summary>
 ''' Holds one CDIHelper, created by InitDocInfo; calls made before InitDocInfo or after
 ''' ReleaseDocInfo return rc_NotInitialized.
@@ -38,7 +36,7 @@ Public Class CDocInfo
         End If
     End Sub
 
-    Public Function GetDocInfo(ByRef dataExchange As GetInfo_DataExchange) As ERetCode Implements IDocInfo.GetDocInfo
+    Public Function GetDocInfo(ByRef dataExchange As IDocInfo.GetInfo_DataExchange) As ERetCode Implements IDocInfo.GetDocInfo
         ' The initialisation check comes first, so a null exchange on an uninitialised
         ' instance reports rc_NotInitialized.
         If True = IsNothing(m_DIHelper) Then
@@ -49,7 +47,7 @@ Public Class CDocInfo
         Return m_DIHelper.GetDocInfo(dataExchange)
     End Function
 
-    Public Function ConvertFile(ByRef dataExchange As Convert_DataExchange) As ERetCode Implements IDocInfo.ConvertFile
+    Public Function ConvertFile(ByRef dataExchange As IDocInfo.Convert_DataExchange) As ERetCode Implements IDocInfo.ConvertFile
         If True = IsNothing(m_DIHelper) Then
             Return ERetCode.rc_NotInitialized
         ElseIf True = IsNothing(dataExchange) Then

@@ -327,8 +327,9 @@ Public Class CGDIImageHelper
                     gdiImg.Save(sOutFilePath, tiffEncoder, tiffEncoderParameters)
                     ' Page 1 was written by Save, so appending starts at page 2. 23 is
                     ' EncoderValue.FrameDimensionPage, which makes each SaveAdd append the
-                    ' active frame as a new page.
-                    For page = 2 To pageCount
+                    ' active frame as a new page. Mono's libgdiplus writes every frame in that
+                    ' Save and has no SaveAdd, so nothing is appended there.
+                    For page = 2 To If(IsNothing(Type.GetType("Mono.Runtime")), pageCount, 1)
                         tiffEncoderParameters.Param(1) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 23L)
                         gdiImg.SelectActiveFrame(ObjDimension, page - 1)
                         gdiImg.SaveAdd(tiffEncoderParameters)

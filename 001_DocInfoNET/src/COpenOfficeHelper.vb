@@ -1,5 +1,3 @@
-Imports DocInfoNET.IDocInfo
-
 ''' <summary>
 ''' Drives the office suite over COM. The service manager and desktop are created on first use
 ''' and kept until Dispose.
@@ -209,7 +207,7 @@ LError_2:
             CFileTools2.CombinePath(dataExchange.sOutFolder, CFileTools2.GetFileName(dataExchange.sFile) & sExt), False)
         Try
             Select Case dataExchange.outFileType
-                Case EFileType.pdf
+                Case IDocInfo.EFileType.pdf
                     retCode = ExportToPDF(ooDoc, sOutFile, GetPDFExporterName(dataExchange.sFile))
             End Select
         Catch ex As Exception

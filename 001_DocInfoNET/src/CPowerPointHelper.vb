@@ -102,7 +102,7 @@ Public Class CPowerPointHelper
             ' The arguments are ReadOnly, Untitled and WithWindow, all false, so no document
             ' window is opened.
             pptDoc = m_COMSrv.Presentations.Open(sFile, 0, 0, 0)
-            If Not (System.Runtime.InteropServices.Marshal.IsComObject(pptDoc)) Then Return ERetCode.rc_FileLoadingFailed
+            If Not (CCOMHelper.ValidateObject(pptDoc)) Then Return ERetCode.rc_FileLoadingFailed
         Catch exp As System.Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "m_COMSrv.Presentations.Open('" + sFile + "') throws an exception: '" + exp.Message + "'")
             Return ERetCode.rc_FileLoadingFailed

@@ -79,11 +79,11 @@ Public Class CABCFileReader
                 ' The text is decoded with the detected encoding. The HTML is then written by
                 ' StreamWriter, which defaults to UTF-8 and matches the meta charset from
                 ' HtmlEncode.
-                Using smSource As IO.StreamReader = New IO.StreamReader(sFile, GetFileEncoding(sFile))
+                Using smSource As IO.StreamReader = New IO.StreamReader(sFile, CCommon.GetFileEncoding(sFile))
                     sSource = smSource.ReadToEnd()
                     ' An empty file is replaced by one space so the page body has content.
                     If sSource.Length = 0 Then sSource = " "
-                    sHtml = HtmlEncode(sSource)
+                    sHtml = CCommon.HtmlEncode(sSource)
                     Dim sTmpPath As String = CFileTools2.CombinePath(m_Data.m_hlpVars.m_sHelperFolder, CFileTools2.GetFileName("temp") & ".html")
                     sHtmlFile = CFileTools2.CreateUnicueFileName(sTmpPath, False)
 
@@ -161,110 +161,6 @@ Public Class CABCFileReader
         Return Nothing
     End Function
 
-
-    Public Shared Function GetFileEncoding(ByVal sFile As String) As Text.Encoding
-        Dim i4Bs(0 To 4) As Byte
-        Using stmFile As IO.FileStream = New IO.FileStream(sFile, IO.FileMode.Open, IO.FileAccess.Read)
-            stmFile.Read(i4Bs, 0, 4)
-        End Using
-        ' Byte order marks decide the encoding before any scan. Unread bytes stay zero when the
-        ' file is shorter than four bytes.
-        If i4Bs(0) = &H2B AndAlso i4Bs(1) = &H2F AndAlso i4Bs(2) = &H76 Then Return System.Text.Encoding.UTF7
-        If i4Bs(0) = &HEF AndAlso i4Bs(1) = &HBB AndAlso i4Bs(2) = &HBF Then Return System.Text.Encoding.UTF8
-        If i4Bs(0) = &HFF AndAlso i4Bs(1) = &HFE Then Return System.Text.Encoding.Unicode
-        If i4Bs(0) = &HFE AndAlso i4Bs(1) = &HFF Then Return System.Text.Encoding.BigEndianUnicode
-        If i4Bs(0) = 0 AndAlso i4Bs(1) = 0 AndAlso i4Bs(2) = &HFE AndAlso i4Bs(3) = &HFF Then Return System.Text.Encoding.UTF32
-        Dim FileArray As Byte() = System.IO.File.ReadAllBytes(sFile)
-        Dim length As Long = New System.IO.FileInfo(sFile).Length
-        Dim pos As Integer = 0
-
-        Dim type8 As Boolean = False
-
-        ' Scans the bytes as UTF-8. Any byte that is not a valid lead byte with the right
-        ' continuation bytes ends the scan and gives the system ANSI code page. Pure ASCII never
-        ' sets type8, so it also gets the ANSI page. For example, C3 A9 counts as one character
-        ' and moves pos by 2. The loop stops at length - 1, so a lone last byte is never checked.
-        While (pos < length - 1)
-            If FileArray(pos) <= &H7F Then
-                pos += 1
-            ElseIf (FileArray(pos) >= &HC2 And FileArray(pos) <= &HDF And FileArray(pos + 1) >= &H80 And
-                FileArray(pos + 1) < &HC0) Then
-                pos += 2
-                type8 = True
-            ElseIf (pos + 2 < length AndAlso FileArray(pos) >= &HE0 AndAlso FileArray(pos) <= &HF0 AndAlso FileArray(pos + 1) >= &H80 AndAlso
-                    FileArray(pos + 1) < &HC0 AndAlso FileArray(pos + 2) >= &H80 AndAlso FileArray(pos + 2) < &HC0) Then
-
-                pos += 3
-                type8 = True
-            ElseIf (pos + 3 < length AndAlso FileArray(pos) >= &HF0 AndAlso FileArray(pos) <= &HF4 AndAlso FileArray(pos + 1) >= &H80 AndAlso
-                    FileArray(pos + 1) < &HC0 AndAlso FileArray(pos + 2) >= &H80 AndAlso FileArray(pos + 2) < &HC0 AndAlso
-                    FileArray(pos + 3) >= &H80 AndAlso FileArray(pos + 3) < &HC0) Then
-                pos += 4
-                type8 = True
-            Else
-                type8 = False
-                Exit While
-            End If
-        End While
-
-        If type8 Then
-            Return System.Text.Encoding.UTF8
-        Else
-            Return System.Text.Encoding.Default
-        End If
-    End Function
-
-    Public Function HtmlEncode(ByVal s As String) As String
-        If IsNothing(s) Then Return Nothing
-        ' Capacity allows about 20% growth for entities, and the builder grows further if needed.
-        Dim sb As New System.Text.StringBuilder(Convert.ToInt32(s.Length * 1.2 + 4))
-
-        sb.Append("<html><head><meta charset=""UTF-8""></head><body><pre>")
-
-        Dim nSpaceCount As Integer = 0
-        For Each c As Char In s
-            Select Case c
-                Case "<"c
-                    sb.Append("&lt;")
-                Case ">"c
-                    sb.Append("&gt;")
-                Case """"c
-                    sb.Append("&quot;")
-                Case "'"c
-                    sb.Append("&#39;")
-                Case "&"c
-                    sb.Append("&amp;")
-                Case " "c
-                    ' Counts every character since the last CR, not only spaces. Once more than 85
-                    ' have passed, the next space becomes a CR, so long lines wrap at a word
-                    ' boundary inside the pre block. Only CR resets the count; LF does not.
-                    If nSpaceCount > 85 Then
-                        sb.Append(Convert.ToChar(13))
-                        nSpaceCount = 0
-                    Else
-                        sb.Append(" ")
-                    End If
-                Case Else
-                    ' Characters 160 to 255 are written as numeric references, so 'é' (233)
-                    ' becomes "&#233;".
-                    If (c >= Convert.ToChar(160)) AndAlso (c < Convert.ToChar(256)) Then
-                        sb.Append("&#")
-                        sb.Append(Convert.ToInt16(c).ToString(System.Globalization.CultureInfo.InvariantCulture))
-                        sb.Append(";")
-                    Else
-                        sb.Append(c)
-                    End If
-            End Select
-            If c <> Convert.ToChar(13) Then
-                nSpaceCount += 1
-            Else
-                nSpaceCount = 0
-            End If
-        Next
-
-        sb.Append("</pre></body></html>")
-        Return sb.ToString()
-    End Function
 
     Public Function LoadHTML(ByVal sFile As String, ByVal nEngineType As Integer) As WebSupergoo.ABCpdf10.Doc
         Dim DocPage As New WebSupergoo.ABCpdf10.Doc

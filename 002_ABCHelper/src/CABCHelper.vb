@@ -131,7 +131,7 @@ Public Class CABCHelper
 				If Not CFileTools2.IsFileExists(sPAF) Then
 					m_Data.ErrorMsgToLog("ProcessFile('" & sFile & "') failed! File '" & sPAF & "' not found")
 				End If
-				Using sr As IO.StreamReader = New IO.StreamReader(sPAF, CABCFileReader.GetFileEncoding(sPAF))
+				Using sr As IO.StreamReader = New IO.StreamReader(sPAF, CCommon.GetFileEncoding(sPAF))
 					While sr.Peek() >= 0
 						Dim s As String = sr.ReadLine
 						' Every line is added as read, including empty ones.

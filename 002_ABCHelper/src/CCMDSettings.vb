@@ -264,7 +264,7 @@ Public Class CCMDSettings
         ' the list then holds exactly one entry.
         If sCheck.StartsWith("@") = True Then
             Dim sFilePath As String = sCheck.TrimStart(New Char() {"@"c})
-            Using sr As StreamReader = New StreamReader(sFilePath, CABCFileReader.GetFileEncoding(sFilePath))
+            Using sr As StreamReader = New StreamReader(sFilePath, CCommon.GetFileEncoding(sFilePath))
                 Do While sr.Peek() >= 0
                     m_SrcPasswords.Add(sr.ReadLine)
                 Loop
@@ -473,7 +473,7 @@ Public Class CCMDSettings
             m_Watermarks = New List(Of CWatermark)
             If sCheck.StartsWith("@") = True Then
                 sCheck = sCheck.TrimStart(New Char() {"@"c})
-                Using sr As StreamReader = New StreamReader(sCheck, CABCFileReader.GetFileEncoding(sCheck))
+                Using sr As StreamReader = New StreamReader(sCheck, CCommon.GetFileEncoding(sCheck))
                     Do While sr.Peek() >= 0
                         m_Watermarks.Add(New CWatermark(sr.ReadLine))
                     Loop

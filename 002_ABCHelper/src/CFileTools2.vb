@@ -88,24 +88,24 @@ Public Class CFileTools2
 	End Function
 
 	''' <summary>
-	''' Returns the text after the last backslash, or the whole string when there is none. For
-	''' example, "C:\d\a.pdf" gives "a.pdf".
+	''' Returns the text after the last backslash or slash, or the whole string when there is none.
+	''' For example, "C:\d\a.pdf" gives "a.pdf".
 	''' </summary>
 	Public Shared Function GetFileNameExt(ByRef sSrcPath As String) As String
 		If IsNothing(sSrcPath) Then
 			Return Nothing
 		End If
-		Return sSrcPath.Substring(sSrcPath.LastIndexOf("\") + 1)
+		Return sSrcPath.Substring(sSrcPath.LastIndexOfAny({"\"c, "/"c}) + 1)
 	End Function
 
 	''' <summary>
-	''' Returns Nothing when there is no backslash. For example, "C:\d\a.pdf" gives "C:\d".
+	''' Returns Nothing when there is no backslash or slash. For example, "C:\d\a.pdf" gives "C:\d".
 	''' </summary>
 	Public Shared Function GetFileDirectory(ByRef sSrcPath As String) As String
 		If IsNothing(sSrcPath) Then
 			Return Nothing
 		End If
-		Dim nDotPos As Integer = sSrcPath.LastIndexOf("\")
+		Dim nDotPos As Integer = sSrcPath.LastIndexOfAny({"\"c, "/"c})
 		If nDotPos < 0 Then
 			Return Nothing
 		End If
@@ -149,12 +149,11 @@ Public Class CFileTools2
 	End Function
 
 	''' <summary>
-	''' Forward slashes become spaces, and the directory is created. The name part is cut to fit
+	''' The directory is created. The name part is cut to fit
 	''' m_nMaxPathLen. On a clash, " (1)", " (2)" and so on are appended, so "a.jpg" becomes "a
 	''' (1).jpg". With bCreateFile set, an empty file reserves the name.
 	''' </summary>
 	Public Shared Function CreateUnicueFileName(ByRef sSrcPath As String, Optional bCreateFile As Boolean = True) As String
-	    sSrcPath = sSrcPath.Replace("/", " ")
         Dim m_sFileDir As String = GetFileDirectory(sSrcPath)
 		Dim sFileExt As String = GetFileExt(sSrcPath)
 		Dim sFileName As String = GetFileName(sSrcPath)

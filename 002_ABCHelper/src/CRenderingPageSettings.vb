@@ -24,6 +24,9 @@ Public Class CRenderingPageSettings
 		nResolutionX = 0
 		nResolutionY = 0
 		If Not IsNothing(pageSettings) Then
+			' Mono leaves PrintableArea empty; the whole paper then counts as printable.
+			Dim rcPrintableArea As System.Drawing.RectangleF = pageSettings.PrintableArea
+			If rcPrintableArea.IsEmpty Then rcPrintableArea = New System.Drawing.RectangleF(0, 0, pageSettings.PaperSize.Width, pageSettings.PaperSize.Height)
 			' Landscape swaps the paper and printable-area dimensions. The right and bottom
 			' margins are what remains after the printable area and the hard margin. For example,
 			' width 850, printable 800 and left 25 give right 25.
@@ -31,16 +34,16 @@ Public Class CRenderingPageSettings
 				dWidth = pageSettings.PaperSize.Height
 				dHeight = pageSettings.PaperSize.Width
 				dHardMarginXLeft = pageSettings.HardMarginX
-				dHardMarginXRight = dWidth - pageSettings.PrintableArea.Height - dHardMarginXLeft
+				dHardMarginXRight = dWidth - rcPrintableArea.Height - dHardMarginXLeft
 				dHardMarginYTop = pageSettings.HardMarginY
-				dHardMarginYBottom = dHeight - pageSettings.PrintableArea.Width - dHardMarginYTop
+				dHardMarginYBottom = dHeight - rcPrintableArea.Width - dHardMarginYTop
 			Else
 				dWidth = pageSettings.PaperSize.Width
 				dHeight = pageSettings.PaperSize.Height
 				dHardMarginXLeft = pageSettings.HardMarginX
-				dHardMarginXRight = dWidth - pageSettings.PrintableArea.Width - dHardMarginXLeft
+				dHardMarginXRight = dWidth - rcPrintableArea.Width - dHardMarginXLeft
 				dHardMarginYTop = pageSettings.HardMarginY
-				dHardMarginYBottom = dHeight - pageSettings.PrintableArea.Height - dHardMarginYTop
+				dHardMarginYBottom = dHeight - rcPrintableArea.Height - dHardMarginYTop
 			End If
 			nResolutionX = pageSettings.PrinterResolution.X
 			nResolutionY = pageSettings.PrinterResolution.Y

@@ -24,7 +24,7 @@ Public Class CWatermark
     ''' from the file.
     ''' </summary>
     Public Sub New(ByVal sWMFile As String)
-        Using Sr As New IO.StreamReader(sWMFile, CABCFileReader.GetFileEncoding(sWMFile))
+        Using Sr As New IO.StreamReader(sWMFile, CCommon.GetFileEncoding(sWMFile))
             Dim buff As String = Sr.ReadToEnd
 
             m_sImageFile = CCmdLineParser.StrToValue(FindStringVariable(buff, "ImageFile"), "")
