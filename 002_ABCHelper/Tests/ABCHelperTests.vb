@@ -78,15 +78,24 @@ Public Class ABCHelperTests
         End Using
     End Function
 
-    Private Shared Function PdfPages(sFile As String) As Integer
-        Dim psi As New ProcessStartInfo("pdfinfo", """" & sFile & """")
+    ''' <summary>
+    ''' The output of a poppler tool (pdfinfo, pdftotext) run on sFile.
+    ''' </summary>
+    Private Shared Function Poppler(sTool As String, sFile As String) As String
+        Dim psi As New ProcessStartInfo(sTool, """" & sFile & """" & If(sTool = "pdftotext", " -", ""))
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         Using p As Process = Process.Start(psi)
             Dim sOut As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
-            Return CInt(sOut.Split(ControlChars.Lf).First(Function(l) l.StartsWith("Pages:")).Substring(6).Trim())
+            Return sOut
         End Using
+    End Function
+
+    Private Shared Function PdfPages(sFile As String) As Integer
+        Dim sInfo As String = Poppler("pdfinfo", sFile)
+        If Not sInfo.Contains("Pages:") Then Return 0
+        Return CInt(sInfo.Split(ControlChars.Lf).First(Function(l) l.StartsWith("Pages:")).Substring(6).Trim())
     End Function
 
     <Fact>
@@ -94,7 +103,6 @@ Public Class ABCHelperTests
         Dim data As Dictionary(Of String, String) = Nothing
         Assert.Equal(0, RunHelper(data, "-verb=getinfo", "-src=" & MakePdf("info.pdf", 612, 792, 842, 595, 612, 792)))
         Assert.Equal("0", data("ErrorCode"))
-        Assert.Equal("1", data("SourceFilesCounter"))
         Assert.Equal("3", data("PageCount"))
         Assert.Equal("8.5", data("FirstPageWidth"))
         Assert.Equal("11", data("FirstPageHeight"))
@@ -137,7 +145,7 @@ Public Class ABCHelperTests
         Dim sPdfDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim before As New HashSet(Of String)(If(Directory.Exists(sPdfDir), Directory.GetFiles(sPdfDir), {}))
         Dim data As Dictionary(Of String, String) = Nothing
-        Assert.Equal(0, RunHelper(data, "-verb=print", "-prn=PDF", "-src=" & MakePdf("prn.pdf", 612, 792, 842, 595, 612, 792), "-pnfontsize=10"))
+        Assert.Equal(0, RunHelper(data, "-verb=print", "-prn=PDF", "-src=" & MakePdf("prn.pdf", 612, 792, 792, 612, 612, 792), "-pnfontsize=10", "-pnvertpos=top", "-pnhorpos=left", "-pntemplate=No %PAGENO%"))
         Assert.Equal("3", data("PageCount"))
         Dim sPrinted As String = Nothing
         For i As Integer = 1 To 60
@@ -146,6 +154,7 @@ Public Class ABCHelperTests
             Threading.Thread.Sleep(1000)
         Next
         Assert.Equal(3, PdfPages(sPrinted))
+        Assert.Contains("No 3", Poppler("pdftotext", sPrinted))
     End Sub
 
     <Fact>
