@@ -141,6 +141,15 @@ Public Class ABCHelperTests
     End Sub
 
     <Fact>
+    Public Sub GetInfoCountsZplLabels()
+        Dim sZpl As String = Path.Combine(m_sDir, "labels.zpl")
+        File.WriteAllText(sZpl, "^XA^FO50,50^A0N,40,40^FDFirst^FS^XZ" & vbLf & "^XA^FO50,50^FDSecond^FS^XZ" & vbLf)
+        Dim data As Dictionary(Of String, String) = Nothing
+        Assert.Equal(0, RunHelper(data, "-verb=getinfo", "-src=" & sZpl))
+        Assert.Equal("2", data("PageCount"))
+    End Sub
+
+    <Fact>
     Public Sub PrintToPdfQueue()
         Dim sPdfDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim before As New HashSet(Of String)(If(Directory.Exists(sPdfDir), Directory.GetFiles(sPdfDir), {}))
