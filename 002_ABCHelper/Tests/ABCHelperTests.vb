@@ -233,6 +233,16 @@ Public Class ABCHelperTests
         Dim sFile As String = Path.Combine(m_sDir, "sub", "a.b.pdf")
         Assert.Equal(sFile, CFileTools2.CreateUnicueFileName(sFile))
         Assert.Equal(Path.Combine(m_sDir, "sub", "a.b (1).pdf"), CFileTools2.CreateUnicueFileName(sFile))
+        ' Existence, copy and removal go through the long-path kernel32 calls.
+        Dim sMissing As String = Path.Combine(m_sDir, "none.pdf")
+        Dim sCopy As String = Path.Combine(m_sDir, "copy.pdf")
+        Assert.False(CFileTools2.IsFileExists(sMissing))
+        Assert.False(CFileTools2.CopyFile(sMissing, sCopy))
+        Assert.True(CFileTools2.CopyFile(sFile, sCopy))
+        Assert.True(CFileTools2.IsFileExists(sCopy))
+        Assert.True(CFileTools2.RemoveFile(sCopy))
+        Assert.False(File.Exists(sCopy))
+        Assert.True(CFileTools2.RemoveFile(sMissing))
     End Sub
 
     <Fact>
