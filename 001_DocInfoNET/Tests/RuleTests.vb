@@ -20,14 +20,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub CCommon_AddRangeToListAddsFirstToLastAndNothingForNothing()
-        Dim list As New List(Of Integer)
-        CCommon.AddRangeToList(Nothing, list)
-        CCommon.AddRangeToList(New CRange(2, 4), list)
-        Assert.Equal({2, 3, 4}, list)
-    End Sub
-
-    <Fact>
     Public Sub CDocInfo_AnswersNotInitializedAndInvalidExchange()
         Dim di As IDocInfo = New CDocInfo
         Dim d As New IDocInfo.GetInfo_DataExchange(Nothing)

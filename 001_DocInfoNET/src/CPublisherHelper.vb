@@ -9,9 +9,6 @@ Public Class CPublisherHelper
     Private m_COMSrv As Object = Nothing
     Private m_sLogFilePath As String = Nothing
 
-    Public Sub New()
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         If IsNothing(m_COMSrv) Then Exit Sub
         Try

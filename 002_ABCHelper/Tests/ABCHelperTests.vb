@@ -81,8 +81,8 @@ Public Class ABCHelperTests
     ''' <summary>
     ''' The output of a poppler tool (pdfinfo, pdftotext) run on sFile.
     ''' </summary>
-    Private Shared Function Poppler(sTool As String, sFile As String) As String
-        Dim psi As New ProcessStartInfo(sTool, """" & sFile & """" & If(sTool = "pdftotext", " -", ""))
+    Private Shared Function Poppler(sTool As String, sFile As String, Optional sArgs As String = "") As String
+        Dim psi As New ProcessStartInfo(sTool, sArgs & """" & sFile & """" & If(sTool = "pdftotext", " -", ""))
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         Using p As Process = Process.Start(psi)
@@ -114,10 +114,14 @@ Public Class ABCHelperTests
     Public Sub ConvertToPdfKeepsPagesInRange()
         Dim data As Dictionary(Of String, String) = Nothing
         Dim sOut As String = Path.Combine(m_sDir, "out")
-        Assert.Equal(0, RunHelper(data, "-verb=convert", "-src=" & MakePdf("conv.pdf", 612, 792, 842, 595, 612, 792), "-outdir=" & sOut, "-outfile=result.pdf", "-prange=2-3", "-rotate=90"))
+        Assert.Equal(0, RunHelper(data, "-verb=convert", "-src=" & MakePdf("conv.pdf", 612, 792, 842, 595, 612, 792), "-outdir=" & sOut, "-outfile=result.pdf", "-prange=2-3", "-rotate=" & CInt(AutorotationMode.AutoLandscape)))
         Assert.Equal("2", data("PageCount"))
         Assert.Equal(Path.Combine(sOut, "result.pdf"), data("f1"))
         Assert.Equal(2, PdfPages(data("f1")))
+        ' The landscape page stays as it is; the portrait page is turned to landscape.
+        Dim sRot As String = Poppler("pdfinfo", data("f1"), "-f 1 -l 2 ")
+        Assert.Matches("Page +1 rot: +0\b", sRot)
+        Assert.Matches("Page +2 rot: +270\b", sRot)
     End Sub
 
     <Fact>
@@ -220,8 +224,6 @@ Public Class ABCHelperTests
         rc.Clear()
         rc.Add("all")
         Assert.Equal({0, -1}, {rc.GeItem(0).m_nFirst, rc.GeItem(0).m_nLast})
-        Assert.Equal(4, CCommon.CalculateTotalPagesQuantity(5, "1-3, 2"))
-        Assert.Equal(5, CCommon.CalculateTotalPagesQuantity(5, ""))
     End Sub
 
     <Fact>

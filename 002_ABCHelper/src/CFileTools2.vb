@@ -313,7 +313,7 @@ Public Class CFileTools2
 
     Public Shared Sub AppendDirToList(ByRef srcFilesList As List(Of String), sDirPath As String, sFindMask As String, bScanSubfolders As Boolean)
         Dim dir = New DirectoryInfo(sDirPath)
-        ' Only the part of sFindMask after its last backslash is used as the search pattern. A dot
+        ' Only the part of sFindMask after its last backslash or slash is used as the search pattern. A dot
         ' is printed to the console for each file added.
         For Each fi As FileInfo In dir.GetFiles(GetFileNameExt(sFindMask))
             srcFilesList.Add(fi.FullName)

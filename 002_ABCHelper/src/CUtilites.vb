@@ -346,7 +346,7 @@ Public Class CUtilites
         Dim newPageRotationInfoAngle As Integer = 0
         Dim page = TryCast(abcDoc.ObjectSoup(abcDoc.Page), Objects.Page)
         Select Case data.m_cmdSet.m_nRotationAngle
-            Case AutorotationMode.AutoLandscape
+            Case AutorotationMode.AutoPortright
                 ' For the orientation flags a page that already matches, and any page that falls
                 ' through Exit Select, gets rotation 0 rather than keeping its old value.
                 If abcDoc.MediaBox.Width > abcDoc.MediaBox.Height Then
@@ -354,7 +354,7 @@ Public Class CUtilites
                 Else
                     Exit Select
                 End If
-            Case AutorotationMode.AutoPortright
+            Case AutorotationMode.AutoLandscape
                 If abcDoc.MediaBox.Width < abcDoc.MediaBox.Height Then
                     newPageRotationInfoAngle = 270
                 Else

@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class Win32Interop
 
-    Public Const MAX_PATH As Integer = 260
+    Private Const MAX_PATH As Integer = 260
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Public Structure WIN32_FIND_DATAW

@@ -66,7 +66,7 @@ Namespace WebSupergoo.ABCpdf10
                 Throw New Exception("PDF password is incorrect.")
             End Try
             ' PDFsharp stamps /ModDate when it opens for modification; the file's own value is put back.
-            Dim info As PdfDocumentInformation = PdfReader.Open(New MemoryStream(data), sPassword, PdfDocumentOpenMode.InformationOnly).Info
+            Dim info As PdfDocumentInformation = PdfReader.Open(New MemoryStream(data), sPassword, PdfDocumentOpenMode.Import).Info
             If info.Elements.ContainsKey("/ModDate") Then doc.Info.Elements("/ModDate") = info.Elements("/ModDate") Else doc.Info.Elements.Remove("/ModDate")
             Clear()
             Pdf = doc
