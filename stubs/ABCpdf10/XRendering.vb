@@ -12,8 +12,8 @@ Namespace WebSupergoo.ABCpdf10
     Public Class XRendering
 
         ''' <summary>
-        ''' Colour space of the rendered bitmap. None renders in the natural space, RGB. Cmyk and
-        ''' Lab come out as RGB, because System.Drawing encodes neither.
+        ''' Colour space of the rendered bitmap. None renders in the natural space, RGB. Lab, and
+        ''' Cmyk in other files than TIFF, come out as RGB, because System.Drawing encodes neither.
         ''' </summary>
         Public Enum ColorSpaceType
             Rgb = 0
@@ -198,6 +198,8 @@ Namespace WebSupergoo.ABCpdf10
             Dim nBits As Integer = Image.GetPixelFormatSize(bmp.PixelFormat)
             Dim nSamples As Integer = If(nBits = 32, 4, If(nBits = 24, 3, 1))
             Dim bPalette As Boolean = nBits = 8 AndAlso ColorSpace = ColorSpaceType.Indexed
+            ' CMYK is written from the RGB rendering: K = 255 - max(R, G, B), C = max - R and so on.
+            Dim bCmyk As Boolean = nBits = 24 AndAlso ColorSpace = ColorSpaceType.Cmyk
             Dim nCompression As LT.Compression = LT.Compression.LZW
             Select Case SaveCompression
                 Case Compression.None : nCompression = LT.Compression.NONE
@@ -208,16 +210,16 @@ Namespace WebSupergoo.ABCpdf10
                 Case Compression.AdobeFlate : nCompression = LT.Compression.ADOBE_DEFLATE
                 Case Compression.Jpeg
                     ' JPEG holds 8-bit grey or RGB only
-                    If nBits = 24 OrElse (nBits = 8 AndAlso Not bPalette) Then nCompression = LT.Compression.JPEG
+                    If (nBits = 24 AndAlso Not bCmyk) OrElse (nBits = 8 AndAlso Not bPalette) Then nCompression = LT.Compression.JPEG
             End Select
             Using tif As LT.Tiff = LT.Tiff.Open(sPath, If(SaveAppend AndAlso File.Exists(sPath), "a", "w"))
                 If tif Is Nothing Then Throw New IOException("Cannot write the TIFF file '" & sPath & "'.")
                 tif.SetField(LT.TiffTag.IMAGEWIDTH, bmp.Width)
                 tif.SetField(LT.TiffTag.IMAGELENGTH, bmp.Height)
                 tif.SetField(LT.TiffTag.BITSPERSAMPLE, nBits \ nSamples)
-                tif.SetField(LT.TiffTag.SAMPLESPERPIXEL, nSamples)
+                tif.SetField(LT.TiffTag.SAMPLESPERPIXEL, If(bCmyk, 4, nSamples))
                 tif.SetField(LT.TiffTag.PLANARCONFIG, LT.PlanarConfig.CONTIG)
-                tif.SetField(LT.TiffTag.PHOTOMETRIC, If(nSamples > 1, LT.Photometric.RGB, If(bPalette, LT.Photometric.PALETTE, LT.Photometric.MINISBLACK)))
+                tif.SetField(LT.TiffTag.PHOTOMETRIC, If(bCmyk, LT.Photometric.SEPARATED, If(nSamples > 1, LT.Photometric.RGB, If(bPalette, LT.Photometric.PALETTE, LT.Photometric.MINISBLACK))))
                 If nSamples = 4 Then tif.SetField(LT.TiffTag.EXTRASAMPLES, 1, New Short() {CShort(LT.ExtraSample.UNASSALPHA)})
                 If bPalette Then
                     Dim r(255) As Short, g(255) As Short, b(255) As Short
@@ -238,7 +240,18 @@ Namespace WebSupergoo.ABCpdf10
                 Dim row(bd.Stride - 1) As Byte
                 For y As Integer = 0 To bmp.Height - 1
                     Marshal.Copy(bd.Scan0 + y * bd.Stride, row, 0, row.Length)
-                    If nSamples > 1 Then
+                    Dim outRow As Byte() = row
+                    If bCmyk Then
+                        Dim cmyk(bmp.Width * 4 - 1) As Byte
+                        For x As Integer = 0 To bmp.Width - 1
+                            Dim nMax As Byte = Math.Max(row(x * 3), Math.Max(row(x * 3 + 1), row(x * 3 + 2)))
+                            cmyk(x * 4) = nMax - row(x * 3 + 2)
+                            cmyk(x * 4 + 1) = nMax - row(x * 3 + 1)
+                            cmyk(x * 4 + 2) = nMax - row(x * 3)
+                            cmyk(x * 4 + 3) = 255 - nMax
+                        Next
+                        outRow = cmyk
+                    ElseIf nSamples > 1 Then
                         ' BGR(A) to RGB(A)
                         For x As Integer = 0 To bmp.Width - 1
                             Dim t As Byte = row(x * nSamples)
@@ -246,7 +259,7 @@ Namespace WebSupergoo.ABCpdf10
                             row(x * nSamples + 2) = t
                         Next
                     End If
-                    tif.WriteScanline(row, y)
+                    tif.WriteScanline(outRow, y)
                 Next
                 bmp.UnlockBits(bd)
                 tif.WriteDirectory()
