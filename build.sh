@@ -13,7 +13,7 @@ labelary=""
 if ! curl -s -o /dev/null -m 2 http://api.labelary.com/; then
   mono stubs/labelary/$out/Labelary.exe > /tmp/labelary.log 2>&1 &
   labelary=$!
-  sleep 2
+  for i in $(seq 20); do curl -s -o /dev/null -m 2 http://api.labelary.com/ && break; sleep 1; done
 fi
 passed=0 failed=0
 for t in 001_DocInfoNET/Tests/$out/DocInfoNET.Tests.dll 002_ABCHelper/Tests/$out/ABCHelper.Tests.dll 003_TaskLauncher/Tests/$out/TaskLauncher.Tests.dll; do
