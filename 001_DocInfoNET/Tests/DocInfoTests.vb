@@ -81,6 +81,7 @@ Public Class DocInfoJobTests
     <InlineData("multi.tif", "1-2, 2", 1, 2)>
     <InlineData("mixed.pdf", "", 2, 3)>
     <InlineData("mail.eml", "", 0, 1)>
+    <InlineData("report.docx", "", 0, 4)>
     Public Sub ColorPages_CountsColourAndGreyPages(sFile As String, sRange As String, nColor As Integer, nGray As Integer)
         Dim d As IDocInfo.GetInfo_DataExchange = Nothing
         Assert.Equal(ERetcode.rc_Ok, GetInfo(IDocInfo.EGetInfoMode.DI_GET_COLORBW_PAGES, sFile, d, sRange))

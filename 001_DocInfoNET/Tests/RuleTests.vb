@@ -94,8 +94,16 @@ Public Class RuleTests
             Dim bIsColor As Boolean = Not bColourEntry
             Assert.Equal(ERetcode.rc_Ok, CGDIImageHelper.IsPageColor(bmp, "x.png", ".png", 1, Nothing, bIsColor))
             Assert.Equal(bColourEntry, bIsColor)
+            ' The same frame as a GIF of one frame, through the image's own frame dimension.
+            Using ms As New MemoryStream()
+                bmp.Save(ms, ImageFormat.Gif)
+                Using gif As Image = Image.FromStream(ms)
+                    bIsColor = Not bColourEntry
+                    Assert.Equal(ERetcode.rc_Ok, CGDIImageHelper.IsPageColor(gif, "x.gif", ".gif", 1, Nothing, bIsColor))
+                    Assert.Equal(bColourEntry, bIsColor)
+                End Using
+            End Using
         End Using
-        Assert.Equal(FrameDimension.Time.Guid, CGDIImageHelper.GetFrameDimensionID(".GIF").Guid)
     End Sub
 
     ''' <summary>

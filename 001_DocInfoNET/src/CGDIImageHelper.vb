@@ -56,16 +56,12 @@ Public Class CGDIImageHelper
     End Function
 
     ''' <summary>
-    ''' GIF frames are animation frames indexed by time, while TIFF and other multi-page files
-    ''' are indexed by page. ToLower makes ".GIF" match as well.
+    ''' The image's own frame dimension: animation frames of a GIF are indexed by time, while TIFF
+    ''' and other multi-page files are indexed by page (libgdiplus lists only Page for a GIF of
+    ''' one frame).
     ''' </summary>
-    Shared Function GetFrameDimensionID(sFileExt As String) As Drawing.Imaging.FrameDimension
-        Dim sFileExt_ = sFileExt.ToLower()
-        If sFileExt_ = ".gif" Then
-            Return Drawing.Imaging.FrameDimension.Time
-        Else
-            Return Drawing.Imaging.FrameDimension.Page
-        End If
+    Shared Function GetFrameDimensionID(gdiImg As Drawing.Image) As Drawing.Imaging.FrameDimension
+        Return New Drawing.Imaging.FrameDimension(gdiImg.FrameDimensionsList(0))
     End Function
 
     ''' <summary>
@@ -74,7 +70,7 @@ Public Class CGDIImageHelper
     ''' </summary>
     Public Shared Function IsPageColor(gdiImg As Drawing.Image, sFile As String, sFileExt As String, nPage As Integer, sLogFilePath As String, ByRef bIsColor As Boolean) As ERetCode
         Try
-            gdiImg.SelectActiveFrame(GetFrameDimensionID(sFileExt), nPage - 1)
+            gdiImg.SelectActiveFrame(GetFrameDimensionID(gdiImg), nPage - 1)
             ' A greyscale format or an all-grey palette settles the answer without reading any
             ' pixels.
             Select Case gdiImg.PixelFormat
@@ -123,7 +119,7 @@ Public Class CGDIImageHelper
         Dim hasResults As New Hashtable()
         Dim arrPagesList As New List(Of Integer)()
 
-        Dim nPages = gdiImg.GetFrameCount(GetFrameDimensionID(sFileExt))
+        Dim nPages = gdiImg.GetFrameCount(GetFrameDimensionID(gdiImg))
 
         'Process pages range
         Dim crTotalRange As New CRange(1, nPages)
@@ -187,7 +183,7 @@ Public Class CGDIImageHelper
         Dim nRetCode = ERetCode.rc_UndefinedError
         dataExchange.nPages = 0
         Try
-            Dim nPages = gdiImg.GetFrameCount(GetFrameDimensionID(CFileTools2.GetFileExt(dataExchange.sFile)))
+            Dim nPages = gdiImg.GetFrameCount(GetFrameDimensionID(gdiImg))
             dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(nPages, dataExchange.sPagesRange)
             nRetCode = ERetCode.rc_Ok
         Catch ex As Exception
@@ -272,7 +268,7 @@ Public Class CGDIImageHelper
             Return ERetCode.rc_UnsupportedFileType
         End If
         Try
-            Dim ObjDimension = GetFrameDimensionID(sFileExt)
+            Dim ObjDimension = GetFrameDimensionID(gdiImg)
             Dim pageCount = gdiImg.GetFrameCount(ObjDimension)
             Select Case dataExchange.outFileType
                 Case IDocInfo.EFileType.png

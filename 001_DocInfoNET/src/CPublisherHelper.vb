@@ -58,6 +58,9 @@ Public Class CPublisherHelper
         If Not CCOMHelper.ValidateObject(pubDoc) Then Exit Sub
         Try
             pubDoc.Close()
+            Runtime.InteropServices.Marshal.FinalReleaseComObject(pubDoc)
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
             pubDoc = Nothing
         Catch ex As Exception
         End Try

@@ -61,6 +61,9 @@ Public Class CSolidEdgeHelper
         If Not CCOMHelper.ValidateObject(seDoc) Then Exit Sub
         Try
             seDoc.Close()
+            Runtime.InteropServices.Marshal.FinalReleaseComObject(seDoc)
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
             seDoc = Nothing
         Catch ex As Exception
         End Try

@@ -63,6 +63,9 @@ Public Class CSolidWorksHelper
         If Not CCOMHelper.ValidateObject(swDoc) Then Exit Sub
         Try
             m_COMSrv.CloseDoc(swDoc.GetTitle())
+            Runtime.InteropServices.Marshal.FinalReleaseComObject(swDoc)
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
             swDoc = Nothing
         Catch ex As Exception
         End Try

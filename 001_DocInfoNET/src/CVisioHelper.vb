@@ -57,6 +57,9 @@ Public Class CVisioHelper
         If Not CCOMHelper.ValidateObject(visDoc) Then Exit Sub
         Try
             visDoc.Close()
+            Runtime.InteropServices.Marshal.FinalReleaseComObject(visDoc)
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
             visDoc = Nothing
         Catch ex As Exception
         End Try

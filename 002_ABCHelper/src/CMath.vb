@@ -26,11 +26,6 @@ Public Class CMath
         Return b
     End Function
 
-    Public Shared Function Maximum(ByVal a As Double, ByVal b As Double) As Double
-        If a > b Then Return a
-        Return b
-    End Function
-
     Public Shared Function Maximum(ByVal a As Object, ByVal b As Object) As Object
         If a > b Then Return a
         Return b

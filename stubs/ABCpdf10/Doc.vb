@@ -46,15 +46,13 @@ Namespace WebSupergoo.ABCpdf10
         End Sub
 
         ''' <summary>
-        ''' Reads a PDF file. A wrong or missing password throws "PDF password is incorrect."; files that
-        ''' are not PDF throw.
+        ''' Reads a PDF file, or imports another format through DocImport. A wrong or missing password
+        ''' throws "PDF password is incorrect."; files that can't be read or imported throw.
         ''' </summary>
         Public Sub Read(ByVal sPath As String, ByVal xr As XReadOptions)
             Dim data As Byte() = File.ReadAllBytes(sPath)
             Dim nHead As Integer = Math.Min(data.Length, 1024)
-            If System.Text.Encoding.ASCII.GetString(data, 0, nHead).IndexOf("%PDF-", StringComparison.Ordinal) < 0 Then
-                Throw New Exception("Unable to read file '" & sPath & "'. The format is not supported.")
-            End If
+            If System.Text.Encoding.ASCII.GetString(data, 0, nHead).IndexOf("%PDF-", StringComparison.Ordinal) < 0 Then data = DocImport.ToPdf(sPath)
             Dim sPassword As String = If(xr Is Nothing OrElse String.IsNullOrEmpty(xr.Password), Nothing, xr.Password)
             Dim doc As PdfDocument
             Try
@@ -632,14 +630,14 @@ Namespace WebSupergoo.ABCpdf10
             If Path.GetExtension(sPath).ToLowerInvariant() = ".xps" Then
                 XpsWriter.Save(Me, sPath)
             Else
-                SavePdf(sPath, False)
+                SavePdf(sPath, Operations.PdfConformance.Pdf)
             End If
         End Sub
 
-        ''' <summary>Saves a copy through PDFsharp (compressed; with PDF/A markers when bPdfA).</summary>
-        Friend Sub SavePdf(ByVal sPath As String, ByVal bPdfA As Boolean)
+        ''' <summary>Saves a copy through PDFsharp (compressed; with the PDF/A markers of the conformance).</summary>
+        Friend Sub SavePdf(ByVal sPath As String, ByVal conformance As Operations.PdfConformance)
             Dim copy As PdfDocument = PdfReader.Open(New MemoryStream(WriteRaw()), PdfDocumentOpenMode.Modify)
-            If bPdfA Then copy.SetPdfA()
+            If conformance <> Operations.PdfConformance.Pdf Then copy.SetPdfA()
             If Encryption.Type <> 0 Then
                 copy.SecuritySettings.UserPassword = Encryption.Password
                 copy.SecuritySettings.OwnerPassword = Encryption.OwnerPassword
@@ -652,7 +650,15 @@ Namespace WebSupergoo.ABCpdf10
                 End Select
                 copy.SecurityHandler.SetEncryption(enc)
             End If
-            copy.Save(sPath)
+            If conformance <> Operations.PdfConformance.PdfA1b Then
+                copy.Save(sPath)
+                Return
+            End If
+            ' PDFsharp's XMP (written uncompressed) says conformance A; B takes its place, same length.
+            Dim ms As New MemoryStream()
+            copy.Save(ms, False)
+            Dim latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+            File.WriteAllBytes(sPath, latin1.GetBytes(latin1.GetString(ms.ToArray()).Replace("<pdfaid:conformance>A<", "<pdfaid:conformance>B<")))
         End Sub
 
         ''' <summary>The current document saved to unencrypted PDF bytes, all pages.</summary>

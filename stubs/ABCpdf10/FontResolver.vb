@@ -4,14 +4,14 @@ Imports PdfSharp.Fonts
 
 Namespace WebSupergoo.ABCpdf10
 
-    Friend Class DejaVuFontResolver
+    Public Class DejaVuFontResolver
         Implements IFontResolver
 
         Private Const FontFolder As String = "/usr/share/fonts/truetype/dejavu/"
         Private Shared ReadOnly s_Lock As New Object()
 
-        ''' <summary>Installs the resolver once for the process.</summary>
-        Friend Shared Sub Install()
+        ''' <summary>Installs the resolver once for the process (the host stand-ins' writers use it too).</summary>
+        Public Shared Sub Install()
             SyncLock s_Lock
                 If GlobalFontSettings.FontResolver Is Nothing Then GlobalFontSettings.FontResolver = New DejaVuFontResolver()
             End SyncLock

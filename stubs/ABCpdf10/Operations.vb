@@ -27,7 +27,7 @@ Namespace WebSupergoo.ABCpdf10.Operations
             Errors.Clear()
             Try
                 If Conformance <> PdfConformance.Pdf AndAlso doc.Encryption.Type <> 0 Then Throw New InvalidOperationException("PDF/A does not allow encryption.")
-                doc.SavePdf(sPath, Conformance <> PdfConformance.Pdf)
+                doc.SavePdf(sPath, Conformance)
             Catch ex As Exception
                 Errors.Add(ex.Message)
             End Try

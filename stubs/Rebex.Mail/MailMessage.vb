@@ -222,11 +222,7 @@ Namespace Rebex.Mail
         ''' Setting it replaces the html view's text, or adds an html view as an alternative to the
         ''' other views (or as the body's first part when there are none).
         ''' </summary>
-        Public Property BodyHtml As String
-            Get
-                Dim oView As AlternateView = FindView("text/html")
-                Return If(oView Is Nothing, Nothing, DirectCast(oView.m_oEntity, TextPart).Text)
-            End Get
+        Public WriteOnly Property BodyHtml As String
             Set(ByVal value As String)
                 Dim oView As AlternateView = FindView("text/html")
                 If oView IsNot Nothing Then

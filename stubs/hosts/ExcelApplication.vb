@@ -1,5 +1,5 @@
 ' Stand-in for the COM server "Excel.Application": opens a workbook from the file itself (xlsx by the
-' worksheets xl/workbook.xml names, the first one active, each printing on one page; other files as
+' worksheets xl/workbook.xml names, its active tab active, each printing on one page; other files as
 ' text split on form feeds, one worksheet per part), saves it as xlsx and exports PDF and XPS.
 Imports System.Runtime.InteropServices
 
@@ -49,7 +49,7 @@ Public Class CExcelWorkbooks
       Optional ByVal IgnoreReadOnlyRecommended As Object = Nothing, Optional ByVal Origin As Object = Nothing, Optional ByVal Delimiter As Object = Nothing, _
       Optional ByVal Editable As Object = Nothing, Optional ByVal Notify As Object = Nothing, Optional ByVal Converter As Object = Nothing, _
       Optional ByVal AddToMru As Object = Nothing) As CExcelWorkbook
-        Dim oBook As New CExcelWorkbook(Me, CHostDocument.ReadPages(Filename))
+        Dim oBook As New CExcelWorkbook(Me, CHostDocument.ReadPages(Filename), CHostDocument.ActiveTab(Filename))
         m_lstOpen.Add(oBook)
         Return oBook
     End Function
@@ -63,17 +63,19 @@ Public Class CExcelWorkbooks
       Optional ByVal Space As Object = Nothing, Optional ByVal Other As Object = Nothing, Optional ByVal OtherChar As Object = Nothing, _
       Optional ByVal FieldInfo As Object = Nothing, Optional ByVal TextVisualLayout As Object = Nothing, Optional ByVal DecimalSeparator As Object = Nothing, _
       Optional ByVal ThousandsSeparator As Object = Nothing, Optional ByVal TrailingMinusNumbers As Object = Nothing, Optional ByVal Local As Object = Nothing)
-        m_lstOpen.Add(New CExcelWorkbook(Me, CHostDocument.ReadPages(Filename)))
+        m_lstOpen.Add(New CExcelWorkbook(Me, CHostDocument.ReadPages(Filename), 0))
     End Sub
 End Class
 
 Public Class CExcelWorkbook
     Private ReadOnly m_Books As CExcelWorkbooks
+    Private ReadOnly m_nActiveTab As Integer
     Public ReadOnly Property Worksheets As New CExcelWorksheets()
     Public Property Saved As Boolean = True
 
-    Friend Sub New(ByVal oBooks As CExcelWorkbooks, ByVal lstSheets As List(Of CHostPage))
+    Friend Sub New(ByVal oBooks As CExcelWorkbooks, ByVal lstSheets As List(Of CHostPage), ByVal nActiveTab As Integer)
         m_Books = oBooks
+        m_nActiveTab = nActiveTab
         For Each oSheet As CHostPage In lstSheets
             Worksheets.m_lstSheets.Add(New CExcelWorksheet(oSheet))
         Next
@@ -81,7 +83,7 @@ Public Class CExcelWorkbook
 
     Public ReadOnly Property ActiveSheet As CExcelWorksheet
         Get
-            Return Worksheets(1)
+            Return Worksheets(m_nActiveTab + 1)
         End Get
     End Property
 

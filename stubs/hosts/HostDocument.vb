@@ -6,7 +6,6 @@ Imports System.IO.Compression
 Imports System.Linq
 Imports System.Xml.Linq
 Imports PdfSharp.Drawing
-Imports PdfSharp.Fonts
 Imports PdfSharp.Pdf
 
 ''' <summary>
@@ -41,7 +40,7 @@ Public Class CHostDocument
         If Not File.Exists(sFile) Then Throw New FileNotFoundException("Could not find file '" & sFile & "'.", sFile)
         Dim sExt As String = Path.GetExtension(sFile).ToLower()
         Select Case sExt
-            Case ".docx", ".docm", ".xlsx", ".xlsm", ".pptx", ".pptm", ".vsdx", ".odt", ".ods", ".odp", ".odg"
+            Case ".docx", ".docm", ".xlsx", ".xlsm", ".pptx", ".pptm", ".vsdx", ".odt", ".ods", ".odp", ".odg", ".odf"
                 Using oZip As ZipArchive = ZipFile.OpenRead(sFile)
                     Return ReadPackage(oZip, sExt)
                 End Using
@@ -145,7 +144,9 @@ Public Class CHostDocument
                 Dim oStats As XElement = Named(Part(oZip, "meta.xml"), "document-statistic").FirstOrDefault()
                 Dim sCount As String = If(IsNothing(oStats), Nothing, Attr(oStats, "page-count"))
                 If IsNothing(sCount) Then Throw New InvalidDataException("meta.xml records no page count.")
-                Return Fit(New List(Of String) From {Paragraphs(Part(oZip, "content.xml"), "p")}, CInt(sCount))
+                ' ODF paragraphs and headings hold their text themselves (in spans, not in <t> elements).
+                Dim sText As String = String.Join(vbCrLf, Part(oZip, "content.xml").Descendants().Where(Function(e) e.Name.LocalName = "p" OrElse e.Name.LocalName = "h").Select(Function(e) e.Value))
+                Return Fit(New List(Of String) From {sText}, CInt(sCount))
         End Select
     End Function
 
@@ -165,26 +166,29 @@ Public Class CHostDocument
         End Try
     End Function
 
+    ''' <summary>
+    ''' The 0-based worksheet tab that xl/workbook.xml records as active (workbookView activeTab);
+    ''' 0 when it records none and for any other file.
+    ''' </summary>
+    Public Shared Function ActiveTab(ByVal sFile As String) As Integer
+        Try
+            Using oZip As ZipArchive = ZipFile.OpenRead(sFile)
+                Dim oView As XElement = Named(Part(oZip, "xl/workbook.xml"), "workbookView").FirstOrDefault()
+                Return If(IsNothing(oView) OrElse IsNothing(Attr(oView, "activeTab")), 0, CInt(Attr(oView, "activeTab")))
+            End Using
+        Catch ex As Exception
+            Return 0
+        End Try
+    End Function
+
     '
     '	Writers..
     '
-    Private Class CFontResolver
-        Implements IFontResolver
-        Public Function ResolveTypeface(ByVal familyName As String, ByVal bold As Boolean, ByVal italic As Boolean) As FontResolverInfo Implements IFontResolver.ResolveTypeface
-            Return New FontResolverInfo("DejaVuSans")
-        End Function
-        Public Function GetFont(ByVal faceName As String) As Byte() Implements IFontResolver.GetFont
-            Return File.ReadAllBytes(Directory.GetFiles("/usr/share/fonts", "DejaVuSans.ttf", SearchOption.AllDirectories).First())
-        End Function
-    End Class
-
     ''' <summary>
     ''' One PDF page per page, its text drawn from the top; PDF/A when bPdfA.
     ''' </summary>
     Public Shared Sub WritePdf(ByVal lstPages As List(Of CHostPage), ByVal sFile As String, Optional ByVal bPdfA As Boolean = False)
-        If IsNothing(GlobalFontSettings.FontResolver) AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
-            GlobalFontSettings.FontResolver = New CFontResolver()
-        End If
+        WebSupergoo.ABCpdf10.DejaVuFontResolver.Install()
         Using pdf As New PdfDocument()
             ' PDF/A here is tagged, so its text goes into paragraphs of a structure tree.
             Dim oStructure As PdfSharp.UniversalAccessibility.StructureBuilder = Nothing
@@ -196,6 +200,8 @@ Public Class CHostDocument
             Dim oFont As New XFont("DejaVu Sans", 10)
             For Each oPage As CHostPage In lstPages
                 Dim page As PdfPage = pdf.AddPage()
+                ' Graphics that draw nothing leave an empty flate stream readers reject: such a page gets no content.
+                If oPage.sText.Trim().Length = 0 Then Continue For
                 Using gfx As XGraphics = XGraphics.FromPdfPage(page)
                     Dim y As Double = 50
                     For Each sLine As String In oPage.sText.Replace(vbCr, "").Replace(vbTab, "    ").Split(ControlChars.Lf)

@@ -23,7 +23,6 @@ Public Class COOPropertyValue
 End Class
 
 Public Class COODesktop
-    Public Property Terminated As Boolean = False
 
     Public Function loadComponentFromURL(ByVal URL As String, ByVal TargetFrameName As String, ByVal SearchFlags As Integer, ByVal Arguments As Object()) As COOComponent
         Dim sFile As String = New Uri(URL).LocalPath
@@ -31,7 +30,6 @@ Public Class COODesktop
     End Function
 
     Public Sub terminate()
-        Terminated = True
     End Sub
 End Class
 

@@ -104,11 +104,8 @@ Public Class CPptPrintOptions
 End Class
 
 Public Class CPptPrintRanges
-    Private ReadOnly m_lstRanges As New List(Of CPptPrintRange)
     Public Function Add(ByVal Start As Integer, ByVal [End] As Integer) As CPptPrintRange
-        Dim oRange As New CPptPrintRange(Start, [End])
-        m_lstRanges.Add(oRange)
-        Return oRange
+        Return New CPptPrintRange(Start, [End])
     End Function
 End Class
 

@@ -46,9 +46,7 @@ Public Class CWordAddIns
 End Class
 
 Public Class CWordBasic
-    Public Property AutoMacrosDisabled As Boolean = False
     Public Sub DisableAutoMacros(Optional ByVal Disable As Object = Nothing)
-        AutoMacrosDisabled = Not CHostDocument.IsGiven(Disable) OrElse CBool(Disable)
     End Sub
 End Class
 
@@ -56,8 +54,6 @@ End Class
 ''' The documents hold no tables, so the selection is never inside one; its borders are kept by index.
 ''' </summary>
 Public Class CWordSelection
-    Public Property Start As Integer
-    Public Property [End] As Integer
     Private ReadOnly m_dicBorders As New Dictionary(Of Integer, CWordBorder)
     Public ReadOnly Property Tables As New CWordTables()
     Public Function Borders(ByVal Index As Integer) As CWordBorder
@@ -186,10 +182,7 @@ Public Class CWordRange
         [End] = nEnd
     End Sub
 
-    Public Property Text As String
-        Get
-            Return m_Doc.Text.Substring(Start, [End] - Start)
-        End Get
+    Public WriteOnly Property Text As String
         Set(value As String)
             Dim s As String = m_Doc.Text
             m_Doc.Text = s.Substring(0, Start) & value & s.Substring([End])
@@ -198,7 +191,5 @@ Public Class CWordRange
     End Property
 
     Public Sub [Select]()
-        m_Doc.Application.Selection.Start = Start
-        m_Doc.Application.Selection.End = [End]
     End Sub
 End Class
