@@ -30,6 +30,18 @@ Public Class CHostPageCollection
     End Sub
 End Class
 
+''' <summary>
+''' A document of the hosts that only count pages (Publisher, Visio).
+''' </summary>
+Public Class CHostPagedDocument
+    Public ReadOnly Property Pages As CHostPageCollection
+    Friend Sub New(ByVal nPages As Integer)
+        Pages = New CHostPageCollection(nPages)
+    End Sub
+    Public Sub Close()
+    End Sub
+End Class
+
 Public Class CHostDocument
 
     ''' <summary>

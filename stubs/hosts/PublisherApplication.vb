@@ -7,19 +7,10 @@ Public Class CPublisherApplication
     Public ReadOnly Property Version As String = "16.0"
 
     Public Function Open(ByVal Filename As String, Optional ByVal [ReadOnly] As Object = Nothing, Optional ByVal AddToRecentFiles As Object = Nothing, _
-      Optional ByVal SaveChanges As Object = Nothing) As CPublisherDocument
-        Return New CPublisherDocument(CHostDocument.ReadPages(Filename).Count)
+      Optional ByVal SaveChanges As Object = Nothing) As CHostPagedDocument
+        Return New CHostPagedDocument(CHostDocument.ReadPages(Filename).Count)
     End Function
 
     Public Sub Quit()
-    End Sub
-End Class
-
-Public Class CPublisherDocument
-    Public ReadOnly Property Pages As CHostPageCollection
-    Friend Sub New(ByVal nPages As Integer)
-        Pages = New CHostPageCollection(nPages)
-    End Sub
-    Public Sub Close()
     End Sub
 End Class

@@ -13,16 +13,7 @@ Public Class CVisioApplication
 End Class
 
 Public Class CVisioDocuments
-    Public Function OpenEx(ByVal FileName As String, ByVal Flags As Integer) As CVisioDocument
-        Return New CVisioDocument(CHostDocument.ReadPages(FileName).Count)
+    Public Function OpenEx(ByVal FileName As String, ByVal Flags As Integer) As CHostPagedDocument
+        Return New CHostPagedDocument(CHostDocument.ReadPages(FileName).Count)
     End Function
-End Class
-
-Public Class CVisioDocument
-    Public ReadOnly Property Pages As CHostPageCollection
-    Friend Sub New(ByVal nPages As Integer)
-        Pages = New CHostPageCollection(nPages)
-    End Sub
-    Public Sub Close()
-    End Sub
 End Class
