@@ -167,11 +167,11 @@ exit_with_error:
                     ' character count.
                     request.ContentLength = byteArray.Length
 
-                    Dim dataStream As System.IO.Stream = request.GetRequestStream()
-                    dataStream.Write(byteArray, 0, byteArray.Length)
-                    dataStream.Close()
-
                     Try
+                        Dim dataStream As System.IO.Stream = request.GetRequestStream()
+                        dataStream.Write(byteArray, 0, byteArray.Length)
+                        dataStream.Close()
+
                         Dim response As HttpWebResponse = request.GetResponse()
                         Dim pdfStream As System.IO.Stream = response.GetResponseStream()
 
@@ -184,12 +184,16 @@ exit_with_error:
                         pdfStream.Close()
                         fileStream.Close()
                     Catch ex As WebException
+                        ' Without the service's PDF there is nothing to load.
+                        CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper::ReadFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
+                        Return ERetCode.rc_FileLoadingFailed
                     End Try
 
                 End Using
 
                 Dim xr As New WebSupergoo.ABCpdf10.XReadOptions
                 nRetCode = LoadDoc(abcDoc, sZPLFilePath, xr)
+                CFileTools2.RemoveFile(sZPLFilePath)
             Case ".txt", ".php", ".vbs", ".vb", ".cmd", ".bat", _
                  ".cpp", ".h", ".java"
                 'sourcecodecomment_2_html
@@ -200,12 +204,13 @@ exit_with_error:
                     If (0 = sSource.Length) Then sSource = " "
                     Dim sHtmlEncodedContent As String = CCommon.HtmlEncode(sSource)
                     ' Every source file is written to a uniquely named temp HTML file in the
-                    ' helper folder and loaded from there.
+                    ' helper folder, loaded from there and removed.
                     Dim sHtmlFile As String = CFileTools2.CreateUnicueFileName(CFileTools2.CombinePath(m_sHelperFolder, CFileTools2.GetFileName("temp") & ".html"), False)
                     Using _sw As New System.IO.StreamWriter(sHtmlFile)
                         _sw.Write(sHtmlEncodedContent)
                     End Using
                     nRetCode = LoadHTML(abcDoc, sHtmlFile, 0)
+                    CFileTools2.RemoveFile(sHtmlFile)
                 End Using
             Case ".ppt", ".pptx"
                 Dim xr As New WebSupergoo.ABCpdf10.XReadOptions
@@ -320,8 +325,8 @@ exit_with_error:
         m_sLogFilePath = dataExchange.sLogFilePath
         m_nABCTimeout = dataExchange.nTimeoutInMilliseconds
         m_bDrawAnnotations = dataExchange.bDrawAnnotations
+        Dim abcDoc As WebSupergoo.ABCpdf10.Doc = Nothing
         Try
-            Dim abcDoc As WebSupergoo.ABCpdf10.Doc = Nothing
             Dim retCode As ERetCode = ReadFile(abcDoc, dataExchange.sFile, dataExchange.sPassword)
 
             ' On failure the helper has already disposed the document it created, so it is not
@@ -332,6 +337,8 @@ exit_with_error:
             abcDoc.Dispose()
             Return ERetCode.rc_Ok
         Catch ex As Exception
+            ' A document loaded before the exception is released here.
+            If Not IsNothing(abcDoc) Then abcDoc.Dispose()
         End Try
 
         Return ERetCode.rc_FileLoadingFailed
@@ -346,8 +353,8 @@ exit_with_error:
         m_sLogFilePath = dataExchange.sLogFilePath
         m_nABCTimeout = dataExchange.nTimeoutInMilliseconds
         m_bDrawAnnotations = dataExchange.bDrawAnnotations
+        Dim abcDoc As WebSupergoo.ABCpdf10.Doc = Nothing
         Try
-            Dim abcDoc As WebSupergoo.ABCpdf10.Doc = Nothing
             Dim retCode As ERetCode = ReadFile(abcDoc, dataExchange.sFile, dataExchange.sPassword)
 
             If retCode <> ERetCode.rc_Ok Then Return retCode
@@ -357,6 +364,8 @@ exit_with_error:
             abcDoc.Dispose()
             Return retCode
         Catch ex As Exception
+            ' A document loaded before the exception is released here.
+            If Not IsNothing(abcDoc) Then abcDoc.Dispose()
         End Try
 
         Return ERetCode.rc_FileLoadingFailed
@@ -368,8 +377,8 @@ exit_with_error:
         m_sLogFilePath = dataExchange.sLogFilePath
         m_nABCTimeout = dataExchange.nTimeoutInMilliseconds
         m_bDrawAnnotations = dataExchange.bDrawAnnotations
+        Dim abcDoc As WebSupergoo.ABCpdf10.Doc = Nothing
         Try
-            Dim abcDoc As WebSupergoo.ABCpdf10.Doc = Nothing
             Dim retCode As ERetCode = ReadFile(abcDoc, dataExchange.sFile, dataExchange.sPassword)
 
             If retCode <> ERetCode.rc_Ok Then Return retCode
@@ -380,6 +389,8 @@ exit_with_error:
             abcDoc.Dispose()
             Return retCode
         Catch ex As Exception
+            ' A document loaded before the exception is released here.
+            If Not IsNothing(abcDoc) Then abcDoc.Dispose()
         End Try
 
         Return ERetCode.rc_FileLoadingFailed

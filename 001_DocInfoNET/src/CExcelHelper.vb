@@ -83,9 +83,9 @@ Public Class CExcelHelper
     Private Function CreateCOMServer(ByVal sCOMServerID As String, ByRef appServer As Object) As ERetCode
         appServer = Nothing
         Try
-            m_oldCI = System.Threading.Thread.CurrentThread.CurrentCulture
             ' The thread culture stays en-US for the lifetime of this helper. Dispose restores the
-            ' culture saved just above.
+            ' culture saved here when the first server was created.
+            If IsNothing(m_oldCI) Then m_oldCI = System.Threading.Thread.CurrentThread.CurrentCulture
             System.Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
         Catch ex As Exception
 
@@ -115,6 +115,13 @@ Public Class CExcelHelper
                 appServer.FileValidation = 1 '<-- enabled
             End If
         Catch ex As Exception
+            ' A server that could not be configured is quit and released, so it is never reused.
+            Try
+                appServer.Quit()
+            Catch ex2 As Exception
+            End Try
+            CCOMHelper.ReleaseCOMServer(appServer)
+            appServer = Nothing
             Return ERetCode.rc_COMServerConfigurationFailed
         End Try
 

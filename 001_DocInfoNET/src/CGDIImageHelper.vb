@@ -218,7 +218,7 @@ Public Class CGDIImageHelper
         If CCOMHelper.ValidateObject(gdiImg) Then
             Try
                 gdiImg.Dispose()
-                Marshal.FinalReleaseComObject(gdiImg)
+                If Marshal.IsComObject(gdiImg) Then Marshal.FinalReleaseComObject(gdiImg)
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
                 gdiImg = Nothing
@@ -318,18 +318,20 @@ Public Class CGDIImageHelper
                     Dim sOutFilePath_ = CFileTools2.CombinePath(dataExchange.sOutFolder, CFileTools2.GetFileName(dataExchange.sFile) & sOutFileExt)
                     Dim sOutFilePath = CFileTools2.CreateUnicueFileName(sOutFilePath_, False)
                     ' 18 is EncoderValue.MultiFrame. The first Save opens the TIFF and keeps
-                    ' it open for the SaveAdd calls.
+                    ' it open for the SaveAdd calls, until the SaveAdd with 20 (Flush) closes it.
                     tiffEncoderParameters.Param(1) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 18L)
                     gdiImg.Save(sOutFilePath, tiffEncoder, tiffEncoderParameters)
                     ' Page 1 was written by Save, so appending starts at page 2. 23 is
                     ' EncoderValue.FrameDimensionPage, which makes each SaveAdd append the
                     ' active frame as a new page. Mono's libgdiplus writes every frame in that
-                    ' Save and has no SaveAdd, so nothing is appended there.
+                    ' Save and has no SaveAdd, so nothing is appended or flushed there.
                     For page = 2 To If(IsNothing(Type.GetType("Mono.Runtime")), pageCount, 1)
                         tiffEncoderParameters.Param(1) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 23L)
                         gdiImg.SelectActiveFrame(ObjDimension, page - 1)
                         gdiImg.SaveAdd(tiffEncoderParameters)
                     Next page
+                    tiffEncoderParameters.Param(1) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 20L)
+                    If IsNothing(Type.GetType("Mono.Runtime")) Then gdiImg.SaveAdd(tiffEncoderParameters)
                     nRetCode = ERetCode.rc_Ok
             End Select
         Catch ex As Exception

@@ -236,10 +236,13 @@ LError_2:
         If retCode <> ERetCode.rc_Ok Then
             GoTo LExit
         End If
-        retCode = fpf.Invoke(ooDoc, dataExchange)
         Try
-            CloseDoc(ooDoc)
-        Catch ex As Exception
+            retCode = fpf.Invoke(ooDoc, dataExchange)
+        Finally
+            Try
+                CloseDoc(ooDoc)
+            Catch ex As Exception
+            End Try
         End Try
 LExit:
         Return retCode

@@ -39,7 +39,7 @@ Public Class CPowerPointHelper
             Try
                 ' The failure from setting Visible is swallowed on purpose. ShowWindow with 0
                 ' (SW_HIDE) is what actually hides the window.
-                appServer.Visible = -1
+                appServer.Visible = 0
             Catch ex As System.Exception
             End Try
             'this is a trick who fakes PowerPoint.
@@ -72,6 +72,13 @@ Public Class CPowerPointHelper
             HideMainWindow(appServer)
 
         Catch exp As System.Exception
+            ' A server that could not be configured is quit and released, so it is never reused.
+            Try
+                appServer.Quit()
+            Catch exp2 As System.Exception
+            End Try
+            CCOMHelper.ReleaseCOMServer(appServer)
+            appServer = Nothing
             Return ERetCode.rc_COMServerConfigurationFailed
         End Try
 

@@ -43,9 +43,11 @@ Public Class CWordHelper
 		If sMessageHeader.Length = 0 Then Return
 		Try
 			' Splits tables while the selection is inside one, so there is a paragraph outside
-			' any table at the document start for the header.
+			' any table at the document start for the header; the selection then moves to that
+			' paragraph, since SplitTable leaves it in the table.
 			While wordDoc.Application.Selection.Tables.Count > 0
 				wordDoc.Application.Selection.SplitTable()
+				wordDoc.Range(Start:=0, [End]:=0).Select()
 			End While
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CWordHelper::AddMessageHeader() throws an exception: '" + ex.Message + "'")
@@ -124,7 +126,7 @@ Public Class CWordHelper
 		' Try to create the COM Server instance
 		Try
 			' The server is stored only by reference. If configuration fails, the instance
-			' created here is neither quit nor released.
+			' created here is quit and released below, so it is never reused unconfigured.
 			appServer = CreateObject(sCOMServerID)
 		Catch ex As Exception
 			Return ERetCode.rc_COMServerCreationFailed
@@ -156,6 +158,12 @@ Public Class CWordHelper
 			appServer.AutomationSecurity = 3
 			appServer.WordBasic.DisableAutoMacros(True)
 		Catch ex As Exception
+			Try
+				appServer.Quit(0)										' wdDoNotSaveChanges
+			Catch ex2 As Exception
+			End Try
+			CCOMHelper.ReleaseCOMServer(appServer)
+			appServer = Nothing
 			Return ERetCode.rc_COMServerConfigurationFailed
 		End Try
 
@@ -192,7 +200,7 @@ Public Class CWordHelper
 
 		Dim sPattern_1 As String = "charset="""
 		Dim cEnclosures_1 As Char() = {""""c}
-		Dim cSeparators_1 As Char() = {ControlChars.Cr, ","c, ";"c, ">"c, ")"c}
+		Dim cSeparators_1 As Char() = {ControlChars.Cr, ControlChars.Lf, ","c, ";"c, ">"c, ")"c}
 
 		Dim nIndex As Integer = sData.IndexOf(sPattern_1)
 		If nIndex < 0 Then
@@ -200,7 +208,8 @@ Public Class CWordHelper
 		End If
 
 		sData = sData.Substring(nIndex + sPattern_1.Length)
-		Dim sSubData As String = sData.Substring(0, sData.IndexOfAny(cSeparators_1))
+		Dim nEnd As Integer = sData.IndexOfAny(cSeparators_1)
+		Dim sSubData As String = sData.Substring(0, If(nEnd < 0, sData.Length, nEnd))
 		sSubData = sSubData.Trim(cEnclosures_1)
 		Return EncodingName2ID(sSubData)
 	End Function
@@ -391,7 +400,14 @@ Public Class CWordHelper
 
 		' Configure/check server connection first..
 		If Ping(m_COMSrv) = False Then
-			' .. try to create/configure it
+			' .. quit and release the one that stopped answering, then try to create/configure it
+			If IsNothing(m_COMSrv) = False Then
+				Try
+					m_COMSrv.Quit(0)									' wdDoNotSaveChanges
+				Catch ex As Exception
+				End Try
+				CCOMHelper.ReleaseCOMServer(m_COMSrv)
+			End If
 			nResultCode = CreateCOMServer(m_sCOMServerID, m_COMSrv)
 			If nResultCode <> ERetCode.rc_Ok Then
 				Return nResultCode
