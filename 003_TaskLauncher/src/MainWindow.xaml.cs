@@ -206,10 +206,11 @@ namespace TaskLauncher
             // Initialize DocInfo target app
             if (diHelper == null)
             {
-                // Created lazily on the first supported query and reused for later jobs. It is
-                // released in Window_Closing.
-                diHelper = new DocInfoNET.CDocInfo();
-                diHelper.InitDocInfo();
+                // Created lazily on the first supported query and kept, once initialised, for
+                // later jobs. It is released in Window_Closing.
+                var helper = new DocInfoNET.CDocInfo();
+                helper.InitDocInfo();
+                diHelper = helper;
             }
 
             d.sFile = jobIni.GetString("Query", "Filepath", "");
