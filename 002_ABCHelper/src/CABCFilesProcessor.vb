@@ -77,7 +77,7 @@ Public Class CABCFilesProcessor
         For nPage = nStartPageNum To (nStartPageNum + nPages - 1)
             srcDoc.PageNumber = nPage
             If m_Data.m_cmdSet.m_bPrintAnnotations Then
-                CXPSPrint.StampPageAnnotations(srcDoc)
+                If Not CXPSPrint.StampPageAnnotations(srcDoc) Then m_Data.ErrorMsgToLog("AppendDocPages(): StampPageAnnotations() failed on page " & nPage.ToString)
             End If
             ' Rect and MediaBox are set before AddPage so the new page and the drawn area match
             ' the source page size.
@@ -198,6 +198,7 @@ Public Class CABCFilesProcessor
         ' "-" skips attachments. "+" takes all of them. Any other value is compared
         ' case-insensitively with the attachment name.
         If ("-" = m_Data.m_cmdSet.m_sAttachedFileName) Then
+            If bMainDocAddedToList OrElse Not abcList.Exists(Function(item) item.m_abcDoc Is abcDoc) Then abcDoc.Dispose()
             Return (abcList.Count > 0)
         End If
         For Each abcEmbeddedFile As KeyValuePair(Of String, FileSpecification) In abcEmbeddedFiles
@@ -227,9 +228,9 @@ Public Class CABCFilesProcessor
             End If
         Next
 
-        ' The original is freed only when AddDocToList returned True, meaning the list holds split
-        ' copies. On False the list item may reference abcDoc itself.
-        If bMainDocAddedToList Then
+        ' The original is freed unless a list item references abcDoc itself: AddDocToList returned
+        ' True, meaning the list holds split copies, or the file was not listed at all.
+        If bMainDocAddedToList OrElse Not abcList.Exists(Function(item) item.m_abcDoc Is abcDoc) Then
             abcDoc.Clear()
             abcDoc.Dispose()
         End If
@@ -267,8 +268,8 @@ Public Class CABCFilesProcessor
                             abcSingleList.m_sLoadedFilePath = "Print Conductor single-job printout"
                         End If
                         abcSingleList.m_abcDoc.Append(abcItem.m_abcDoc)
-                        abcItem.Dispose()
                     End If
+                    abcItem.Dispose()
                 Next
                 abcList.Clear()
             Next

@@ -92,7 +92,7 @@ Public Class CABCSignatureValidator
                     im.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
                     ' Rewinds the stream, because Save leaves the position at the end.
                     ms.Position = 0
-                    Dim imageBytes As Byte() = New Byte(ms.Length) {}
+                    Dim imageBytes As Byte() = New Byte(CInt(ms.Length) - 1) {}
                     ms.Read(imageBytes, 0, CInt(ms.Length))
                     ' Get XImage object
                     img.SetData(imageBytes)

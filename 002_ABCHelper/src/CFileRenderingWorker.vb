@@ -84,18 +84,20 @@ Public Class CFileRenderingWorker
     Public Overrides Sub DoRenderPage()
         ' When overwriting is off, the last argument asks for a unique name.
         Dim sOutFile As String = CUtilites.GenerateOutFileName("%ODIRNAME%\%DFNAME% p%PAGENO%%DFEXT%", m_sLoadedFilePath, m_nPageNum, m_Data, Not m_Data.m_cmdSet.m_bOwervriteExistingFile)
-        m_renderedPageData.m_sPagePath = DOCPage2File(sOutFile)
-        If IsNothing(m_renderedPageData.m_sPagePath) Then
-            m_Data.ErrorMsgToLog("DoRenderPage() failed!")
-        Else
-            m_renderedPageData.m_nPageNum = m_nPageNum
-            m_renderedPageData.m_bRendered = True
-        End If
-
-        ' The render operation is released on success and on logged failure, so the next render
-        ' needs a fresh SetData.
-        m_RenderOperation.Dispose()
-        m_RenderOperation = Nothing
+        Try
+            m_renderedPageData.m_sPagePath = DOCPage2File(sOutFile)
+            If IsNothing(m_renderedPageData.m_sPagePath) Then
+                m_Data.ErrorMsgToLog("DoRenderPage() failed!")
+            Else
+                m_renderedPageData.m_nPageNum = m_nPageNum
+                m_renderedPageData.m_bRendered = True
+            End If
+        Finally
+            ' The render operation is released on success, on logged failure and when saving
+            ' throws, so the next render needs a fresh SetData.
+            m_RenderOperation.Dispose()
+            m_RenderOperation = Nothing
+        End Try
     End Sub	' DoRenderPage
 
 	''' <summary>

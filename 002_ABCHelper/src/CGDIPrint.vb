@@ -56,6 +56,8 @@ Public Class CGDIPrint
                 nPosY = (outRect.Top + (outRect.Height - stringsize.Height))
         End Select
         g.DrawString(sPNo, fnt, pn.m_FontBrush, New PointF(nPosX, nPosY), fmt)
+        fnt.Dispose()
+        fmt.Dispose()
     End Sub
     '
     Public Shared Sub DrawCutMarks(ByVal g As Graphics, ByVal p As System.Drawing.Pen, ByVal outRect As RectangleF)
@@ -146,11 +148,11 @@ Public Class CGDIPrint
                 End If
                 'Display print area if need
                 If CBool(m_Data.m_cmdSet.m_bDisplayPrintArea) = True Then
-                    g.DrawRectangle(New System.Drawing.Pen(Color.Red), rpd.m_outRect.X, rpd.m_outRect.Y, rpd.m_outRect.Width, rpd.m_outRect.Height)
+                    g.DrawRectangle(Pens.Red, rpd.m_outRect.X, rpd.m_outRect.Y, rpd.m_outRect.Width, rpd.m_outRect.Height)
                 End If
                 'Print cutMarks if need
                 If m_Data.m_cmdSet.m_bPrintCutMarks = True Then
-                    DrawCutMarks(g, New System.Drawing.Pen(Color.Black), rpd.m_outRect)
+                    DrawCutMarks(g, Pens.Black, rpd.m_outRect)
                 End If
                 '
                 m_nProcessedPagesCounter += m_Data.m_cmdSet.m_nCopiesToPrint

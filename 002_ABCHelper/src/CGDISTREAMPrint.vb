@@ -329,10 +329,10 @@ Public Class CGDISTREAMPrint
                     CGDIPrint.AddPageNumber(g, rpd.m_nPageNum, m_Data.m_hlpVars.m_nPagesQty, m_Data.m_cmdSet.m_sSrcDocFile, m_Data.m_cmdSet.m_PageNumber, rpd.m_pageRect)
                 End If
                 If Me.m_Data.m_cmdSet.m_bDisplayPrintArea Then
-                    g.DrawRectangle(New Pen(Color.Red), rpd.m_outRect.X, rpd.m_outRect.Y, rpd.m_outRect.Width, rpd.m_outRect.Height)
+                    g.DrawRectangle(Pens.Red, rpd.m_outRect.X, rpd.m_outRect.Y, rpd.m_outRect.Width, rpd.m_outRect.Height)
                 End If
                 If Me.m_Data.m_cmdSet.m_bPrintCutMarks Then
-                    CGDIPrint.DrawCutMarks(g, New Pen(Color.Black), rpd.m_outRect)
+                    CGDIPrint.DrawCutMarks(g, Pens.Black, rpd.m_outRect)
                 End If
                 ' Counts copies, so 3 pages with 2 copies gives 6.
                 m_nProcessedPagesCounter += m_Data.m_cmdSet.m_nCopiesToPrint

@@ -434,6 +434,7 @@ Public Class CUtilites
         Try
             im.SetFile(wm.m_sImageFile)
         Catch ex As Exception
+            im.Dispose()
             ' The error code is set before throwing so the caller can report it after catching.
             data.m_hlpVars.m_nErrorCode = iRetcode.irc_StampFileLoadingFailed
             Throw New Exception("Unable to load stamp image from file: '" + wm.m_sImageFile + "'. Exception message: '" + ex.Message + "'")

@@ -241,7 +241,7 @@ Public Class CXPSPrint
             ' Stamping changes the source document itself, so later pages and later uses see the
             ' flattened annotations.
             If abcItem.m_abcDoc.Rendering.DrawAnnotations Then
-                StampPageAnnotations(abcItem.m_abcDoc)
+                If Not StampPageAnnotations(abcItem.m_abcDoc) Then m_Data.ErrorMsgToLog("CreatePreprocessedXPS(): StampPageAnnotations() failed on page " & abcItem.m_abcDoc.PageNumber.ToString)
             End If
 
             Dim a As WebSupergoo.ABCpdf10.XRect = abcItem.m_abcDoc.CropBox
@@ -376,6 +376,7 @@ Public Class CXPSPrint
 
         If IsNothing(prnTicket) Then
             m_Data.ErrorMsgToLog("DoWork(): CurrentPrintTicket call failed")
+            pq.Dispose()
             Return 0
         End If
 
@@ -383,6 +384,7 @@ Public Class CXPSPrint
 
         If IsNothing(prnCap) Then
             m_Data.ErrorMsgToLog("DoWork(): GetPrintCapabilities() failed")
+            pq.Dispose()
             Return 0
         End If
 
@@ -463,11 +465,13 @@ Public Class CXPSPrint
 
             ' The job is named after the loaded file, including its extension.
             If IsNothing(pq.AddJob(CFileTools2.GetFileNameExt(abcItem.m_sLoadedFilePath), retXPS_Path, False)) Then
+                pq.Dispose()
                 Return 0
             End If
             pq.Dispose()
             Return m_nProcessedPagesCounter
         End If
+        pq.Dispose()
         Return 0
     End Function
 End Class
