@@ -202,9 +202,10 @@ Public Class CXPSPrint
         Dim paperWidth = 0R
         Dim paperHeight = 0R
 
-        ' The printable area is reported in portrait terms. In landscape the paper sides swap, and
-        ' the origin offsets become the right and bottom paddings. Example in portrait: width 595,
-        ' origin 4 and extent 587 give a right padding of 595 - 587 - 4 = 4.
+        ' The printable area is reported in portrait terms. In landscape the paper sides swap, so
+        ' the height offset and extent give the horizontal paddings and the width ones the
+        ' vertical paddings, and the origin offsets become the right and bottom paddings. Example
+        ' in portrait: width 595, origin 4 and extent 587 give a right padding of 595 - 587 - 4 = 4.
         If (prnTicket.PageOrientation = PageOrientation.Portrait) Or _
             (prnTicket.PageOrientation = PageOrientation.ReversePortrait) Then
             paperWidth = CUtilites.Framework2Point(prnTicket.PageMediaSize.Width.Value)
@@ -224,11 +225,11 @@ Public Class CXPSPrint
             paperWidth = CUtilites.Framework2Point(prnTicket.PageMediaSize.Height.Value)
             paperHeight = CUtilites.Framework2Point(prnTicket.PageMediaSize.Width.Value)
 
-            paddingRightStd = CUtilites.Framework2Point(paddings.OriginWidth)
-            paddingLeftStd = paperWidth - CUtilites.Framework2Point(paddings.ExtentWidth) - paddingRightStd
+            paddingRightStd = CUtilites.Framework2Point(paddings.OriginHeight)
+            paddingLeftStd = paperWidth - CUtilites.Framework2Point(paddings.ExtentHeight) - paddingRightStd
 
-            paddingBottomStd = CUtilites.Framework2Point(paddings.OriginHeight)
-            paddingTopStd = paperHeight - CUtilites.Framework2Point(paddings.ExtentHeight) - paddingBottomStd
+            paddingBottomStd = CUtilites.Framework2Point(paddings.OriginWidth)
+            paddingTopStd = paperHeight - CUtilites.Framework2Point(paddings.ExtentWidth) - paddingBottomStd
         End If
 
         Dim targetDoc As New WebSupergoo.ABCpdf10.Doc
