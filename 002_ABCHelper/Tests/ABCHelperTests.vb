@@ -137,6 +137,39 @@ Public Class ABCHelperTests
     End Sub
 
     <Fact>
+    Public Sub ConvertToPngKeepsAlphaAndScalesByWidthAlone()
+        Dim data As Dictionary(Of String, String) = Nothing
+        Assert.Equal(0, RunHelper(data, "-verb=convert", "-src=" & MakePdf("a.pdf", 612, 792), "-outdir=" & m_sDir, "-outfile=a", "-outfmt=png", "-cs=rgba", "-width=300"))
+        Using bmp As New Bitmap(data("f1"))
+            Assert.Equal(300, bmp.Width)
+            Assert.True(Image.IsAlphaPixelFormat(bmp.PixelFormat))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AppendWithOverwriteKeepsEverySource()
+        Dim sList As String = Path.Combine(m_sDir, "list.txt")
+        File.WriteAllLines(sList, {MakePdf("a1.pdf", 612, 792, 612, 792), MakePdf("a2.pdf", 612, 792)})
+        Dim data As Dictionary(Of String, String) = Nothing
+        Dim sOut As String = Path.Combine(m_sDir, "new")
+        Assert.Equal(0, RunHelper(data, "-verb=convert", "-src=@" & sList, "-outdir=" & sOut, "-outfile=all.pdf", "-multipage=append", "-overwrite=1"))
+        Assert.Equal(3, PdfPages(Path.Combine(sOut, "all.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub PageRangeHoldsForEveryFile()
+        Dim sList As String = Path.Combine(m_sDir, "list.txt")
+        File.WriteAllLines(sList, {MakePdf("p1.pdf", 612, 792, 612, 792, 612, 792), MakePdf("p2.pdf", 612, 792, 612, 792, 612, 792)})
+        Dim data As Dictionary(Of String, String) = Nothing
+        ' With a printer given, each file is split by paper size first.
+        Assert.Equal(0, RunHelper(data, "-verb=convert", "-prn=PDF", "-src=@" & sList, "-outdir=" & m_sDir, "-prange=2-3"))
+        Assert.Equal("4", data("PageCount"))
+        ' A single job with no page in range fails as such.
+        Assert.NotEqual(0, RunHelper(data, "-verb=print", "-prn=PDF", "-src=" & MakePdf("p3.pdf", 612, 792), "-prange=5", "-singlejob=1"))
+        Assert.Equal(CInt(iRetcode.irc_NoPagesInRange).ToString, data("ErrorCode"))
+    End Sub
+
+    <Fact>
     Public Sub ConvertToXpsWritesPackage()
         Dim data As Dictionary(Of String, String) = Nothing
         Assert.Equal(0, RunHelper(data, "-verb=convert", "-src=" & MakePdf("x.pdf", 612, 792), "-outdir=" & m_sDir, "-outfile=x", "-outfmt=xps"))
@@ -187,6 +220,8 @@ Public Class ABCHelperTests
         Assert.Equal(CInt(iRetcode.irc_IncorrectPassword).ToString, data("ErrorCode"))
         Assert.Equal(0, RunHelper(data, "-verb=getinfo", "-src=" & sEnc, "-spwd=secret"))
         Assert.Equal("1", data("PageCount"))
+        ' Bad arguments end with an error code too.
+        Assert.NotEqual(0, RunHelper(data, "-verb=getinfo", "-src=" & sEnc, "-copies=0"))
     End Sub
 
     <Fact>
@@ -245,6 +280,13 @@ Public Class ABCHelperTests
         Assert.True(CFileTools2.RemoveFile(sCopy))
         Assert.False(File.Exists(sCopy))
         Assert.True(CFileTools2.RemoveFile(sMissing))
+        ' Names without an extension, also in a folder whose name has a dot.
+        Assert.Equal("", CFileTools2.GetFileExt("/tmp/d.x/a"))
+        Assert.False(CFileTools2.IsFileNameTooLong("a"))
+        Assert.False(CFileTools2.IsFileNameTooLong("/tmp/a"))
+        Dim sNoExt As String = Path.Combine(m_sDir, "d.x", "a")
+        Assert.Equal(sNoExt, CFileTools2.CreateUnicueFileName(sNoExt))
+        Assert.Equal(sNoExt & " (1)", CFileTools2.CreateUnicueFileName(sNoExt))
     End Sub
 
     <Fact>
@@ -290,6 +332,8 @@ Public Class ABCHelperTests
         Assert.Equal(EWMMethod.Overdraw, wm.m_nEWMMethod)
         Assert.Equal(SizeMeasure.Pixels, wm.m_nOffsetMeasure)
         Assert.False(wm.m_bFillBackground)
+        File.WriteAllText(sKeys, "ScaleMode=1")
+        Assert.Equal(1, New CWatermark(sKeys).m_nScaleMode)
     End Sub
 
 End Class

@@ -242,7 +242,9 @@ Public Class CABCConverter
             Case Multipage.append
                 ' make out file with the same name if doc is multipage'
                 Dim sOutFile As String = ABCHelper.CUtilites.GenerateOutFileName("%ODIRNAME%\%DFNAME%%DFEXT%", abcItem.m_sSrcFilePath, 0, m_Data, False)      ' sets without subfolder structure
-                If m_Data.m_cmdSet.m_bOwervriteExistingFile Then
+                ' Overwriting removes an earlier output only before the first source of this run
+                ' is appended, that is while the report list is still empty.
+                If m_Data.m_cmdSet.m_bOwervriteExistingFile And (m_Data.m_hlpVars.m_saOutFilesList.Count = 0) Then
                     Dim bOk As Boolean = CFileTools2.RemoveFile(sOutFile)
                     If Not bOk Then
                         ' If an existing output cannot be removed while overwriting is on, nothing
@@ -266,6 +268,8 @@ Public Class CABCConverter
                 nResult += SaveABC(abcDocOut, sOutTmpFile, False)
                 abcDocOut.Clear()
                 If nResult > 0 Then
+                    ' SaveABC made only the helper folder, so the output folder is made here.
+                    CFileTools2.CreateFolder(CFileTools2.GetFileDirectory(sOutFile))
                     If Not CFileTools2.MoveFile(sOutTmpFile, sOutFile) Then
                         nResult = 0
                     End If

@@ -18,8 +18,10 @@ Public Class CABCFilesProcessor
 
 #Region "Service functions"
 
-    Public Function GetPagesListFromRanges(ByRef abcDoc As Doc) As List(Of Integer)
+    Public Function GetPagesListFromRanges(ByRef abcDoc As Doc, Optional bAllPages As Boolean = False) As List(Of Integer)
 
+        ' A split copy holds only the selected pages, so it takes all of them.
+        If bAllPages Then Return Enumerable.Range(1, abcDoc.PageCount).ToList
         Dim nRangesCount As Integer = m_Data.m_cmdSet.m_PagesRange.GetItemsQuantity
 
         If nRangesCount < 1 Then
@@ -132,6 +134,9 @@ Public Class CABCFilesProcessor
             Return False
         End If
 
+        ' Each split document holds only the selected pages, renumbered from 1, so its item takes
+        ' all of them. For example, pages 5-6 of a 10-page file become a two-page document, where
+        ' "5-6" would select nothing.
         Dim abcDoc2 As Doc = Nothing
         Dim PSprev As PaperSize = Nothing
         For nPage As Integer = 0 To (listOfPages.GetItemsCount - 1)
@@ -141,7 +146,7 @@ Public Class CABCFilesProcessor
                 abcDoc2 = New Doc
                 Dim sDoc2Proc2 As String = CFileTools2.GetFileName(sFile) & " (" & PSprev.PaperName & " pages)" & CFileTools2.GetFileExt(sFile)
                 sDoc2Proc2 = CFileTools2.ClearFileName(sDoc2Proc2)
-                abcList.Add(New CABCListItem(abcDoc2, sFile, sDoc2Proc2, PSprev))
+                abcList.Add(New CABCListItem(abcDoc2, sFile, sDoc2Proc2, PSprev) With {.m_bAllPages = True})
             Else
                 Dim PS As PaperSize = m_Data.m_hlpVars.DeterminatePageFormat(CInt(CUtilites.ABC2Point(abcDoc.CropBox.Width)), CInt(CUtilites.ABC2Point(abcDoc.CropBox.Height)))
                 ' A new document starts only when the paper kind differs from the previous page,
@@ -151,18 +156,13 @@ Public Class CABCFilesProcessor
                     abcDoc2 = New Doc
                     Dim sDoc2Proc2 As String = CFileTools2.GetFileName(sFile) & " (" & PS.PaperName & " pages)" & CFileTools2.GetFileExt(sFile)
                     sDoc2Proc2 = CFileTools2.ClearFileName(sDoc2Proc2)
-                    abcList.Add(New CABCListItem(abcDoc2, sFile, sDoc2Proc2, PS))
+                    abcList.Add(New CABCListItem(abcDoc2, sFile, sDoc2Proc2, PS) With {.m_bAllPages = True})
                     PSprev = PS
                 End If
             End If
             ' The current page is appended to whichever split document is currently open.
             AppendDocPages(abcDoc, abcDoc.PageNumber, 1, abcDoc2)
         Next
-        ' Each split document already holds only the selected pages, renumbered from 1, so the
-        ' range is reset to "all". For example, pages 5-6 of a 10-page file become a two-page
-        ' document, where "5-6" would select nothing.
-        m_Data.m_cmdSet.m_PagesRange.Clear()
-        m_Data.m_cmdSet.m_PagesRange.Add("all")
 
         Return True
     End Function
@@ -256,7 +256,7 @@ Public Class CABCFilesProcessor
                 Dim abcList As New List(Of CABCListItem)
                 LoadFileToList(sFile, abcList)
                 For Each abcItem As CABCListItem In abcList
-                    Dim pagesList As List(Of Integer) = GetPagesListFromRanges(abcItem.m_abcDoc)
+                    Dim pagesList As List(Of Integer) = GetPagesListFromRanges(abcItem.m_abcDoc, abcItem.m_bAllPages)
                     If Not IsNothing(pagesList) Then
                         Dim listOfPages As New CListOfPages(pagesList)
                         ' Remapping first keeps only the selected pages in the merged job.
@@ -276,8 +276,13 @@ Public Class CABCFilesProcessor
             ' Update "PagesRange"
             m_Data.m_cmdSet.m_PagesRange.Clear()
             m_Data.m_cmdSet.m_PagesRange.Add("all")
-            ' Process "abcSingleList" as single list:
-            bRes = bRes Or ProcessDocument(abcSingleList)
+            ' Process "abcSingleList" as single list. With no pages from any file it has no
+            ' document; that fails as no pages in range unless a file failed to load.
+            If IsNothing(abcSingleList.m_abcDoc) Then
+                If m_Data.m_hlpVars.m_nErrorCode = iRetcode.irc_Ok Then m_Data.m_hlpVars.m_nErrorCode = iRetcode.irc_NoPagesInRange
+            Else
+                bRes = bRes Or ProcessDocument(abcSingleList)
+            End If
             abcSingleList.Dispose()
             Return bRes
         End If
@@ -339,7 +344,7 @@ Public Class CABCFilesProcessor
             m_Data.SpannedMsgToLog("ProcessDocument() Warning: '" & abcItem.m_sLoadedFilePath & "' is XFA file (Adobe XML Forms Architecture). XFA is not a part of, the ISO standard for PDF file. Because of this it may be processed not correctly.")
         End If
 
-        Dim pagesList As List(Of Integer) = GetPagesListFromRanges(abcItem.m_abcDoc)
+        Dim pagesList As List(Of Integer) = GetPagesListFromRanges(abcItem.m_abcDoc, abcItem.m_bAllPages)
         If IsNothing(pagesList) Then
             m_Data.WarningMsgToLog("ProcessDocument() failed: No pages in range!")
             m_Data.m_hlpVars.m_nErrorCode = iRetcode.irc_NoPagesInRange

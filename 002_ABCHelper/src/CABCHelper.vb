@@ -27,11 +27,12 @@ Public Class CABCHelper
 		End If
 
 		Try
-			' If this throws, m_Data stays Nothing, and every later member that uses m_Data will
-			' fail.
+			' If this throws, m_Data stays Nothing, so the caller ends at once and the process exits
+			' with irc_Uncknown.
 			m_Data = New CABCHelperData(cmdArgs)
 		Catch ex As Exception
 			Console.WriteLine("Sub New(): New CABCHelperData(cmdArgs) failed! Exception message: " & ex.Message)
+			Environment.ExitCode = iRetcode.irc_Uncknown
 		End Try
 	End Sub
 

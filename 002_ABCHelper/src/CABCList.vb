@@ -56,6 +56,7 @@ Public Class CABCListItem
     Public m_sSrcFilePath As String = Nothing   ' path to source input file
     Public m_sLoadedFilePath As String = Nothing   ' path to loaded file
     Public m_PapSize As PaperSize = Nothing
+    Public m_bAllPages As Boolean = False       ' holds only the selected pages, so all of them are taken
 
     Public Sub New()
 

@@ -179,6 +179,7 @@ Public Class CCMDSettings
         m_sOutputFolderPath = cmdSet.m_sOutputFolderPath
         m_bOwervriteExistingFile = cmdSet.m_bOwervriteExistingFile
         m_nCS = cmdSet.m_nCS
+        m_bKeepAlphaChannel = cmdSet.m_bKeepAlphaChannel
         m_nCompression = cmdSet.m_nCompression
         m_nMultipage = cmdSet.m_nMultipage
         m_nVRes = cmdSet.m_nVRes

@@ -116,10 +116,11 @@ Public Class CFileTools2
 		If IsNothing(sSrcPath) Then
 			Return Nothing
 		End If
-		' The result includes the dot, so "a.pdf" gives ".pdf".
+		' The result includes the dot, so "a.pdf" gives ".pdf"; a name without one gives "". A dot
+		' before the last backslash or slash belongs to a folder, not to the name.
 		Dim nDotPos As Integer = sSrcPath.LastIndexOf(".")
-		If nDotPos < 0 Then
-			Return Nothing
+		If nDotPos <= sSrcPath.LastIndexOfAny({"\"c, "/"c}) Then
+			Return ""
 		End If
 		Return sSrcPath.Substring(nDotPos)
 	End Function
@@ -144,7 +145,7 @@ Public Class CFileTools2
 		Dim sFileExt As String = GetFileExt(sSrcPath)
 		Dim sFileName As String = GetFileName(sSrcPath)
 		' The name part gets the room left after the directory, one separator and the extension.
-		Dim nFileNameMaxLen As Integer = m_nMaxPathLen - (sFileDir.Length + 1 + sFileExt.Length)
+		Dim nFileNameMaxLen As Integer = m_nMaxPathLen - (Len(sFileDir) + 1 + sFileExt.Length)
 		Return (sFileName.Length > nFileNameMaxLen)
 	End Function
 

@@ -282,6 +282,9 @@ Public Class CUtilites
         ByRef dpiX As Double, _
         ByRef dpiY As Double)
 
+        ' A side given as 0 follows the other side's ratio: width 500 for 1000x800 gives height 400.
+        If dstWidth = 0 Then dstWidth = dstHeight * srcWidth / srcHeight
+        If dstHeight = 0 Then dstHeight = dstWidth * srcHeight / srcWidth
         If bKeepProportins Then
             Dim r1 As Double = dstHeight / srcHeight
             Dim r As Object = CMath.Minimum(dstWidth / srcWidth, r1)

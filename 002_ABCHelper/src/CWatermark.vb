@@ -42,8 +42,9 @@ Public Class CWatermark
             End Select
 
             m_nScalePicMode = Convert.ToInt32(CCmdLineParser.StrToValue(FindStringVariable(buff, "ScalePicMode"), m_nScalePicMode.ToString))
-            If m_nScaleMode >= 0 Then
-                m_nScaleMode = 2
+            ' Only a negative picture mode scales further, so any other value is stored as 2.
+            If m_nScalePicMode >= 0 Then
+                m_nScalePicMode = 2
             End If
 
             sScaleMode = FindStringVariable(buff, "BGColor")
