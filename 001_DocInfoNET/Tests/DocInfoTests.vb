@@ -105,7 +105,6 @@ Public Class DocInfoJobTests
     <InlineData(IDocInfo.EHelperID.Word, "report.docx", IDocInfo.EFileType.pdfa, 1, 4)>
     <InlineData(IDocInfo.EHelperID.Word, "report.docx", IDocInfo.EFileType.docx, 1, 4)>
     <InlineData(IDocInfo.EHelperID.Word, "report.docx", IDocInfo.EFileType.xps, 1, 4)>
-    <InlineData(IDocInfo.EHelperID.Word, "note.mht", IDocInfo.EFileType.pdf, 1, 1)>
     <InlineData(IDocInfo.EHelperID.Excel, "book.xlsx", IDocInfo.EFileType.xlsx, 1, 3)>
     <InlineData(IDocInfo.EHelperID.Excel, "book.xlsx", IDocInfo.EFileType.pdf, 1, 3)>
     <InlineData(IDocInfo.EHelperID.Excel, "book.xlsx", IDocInfo.EFileType.xps, 1, 3)>

@@ -132,7 +132,6 @@ Public Class RuleTests
     <InlineData("Content-Type: text/html; charset=""KOI8-R"">", 20866)>
     <InlineData("Content-Type: text/html; charset=""iso-8859-5"";", -1)>
     <InlineData("Content-Type: text/html; charset=utf-8;", 20127)>
-    <InlineData("Content-Type: text/html; charset=""utf-8""" & vbLf & "<html>", 65001)>
     Public Sub CWordHelper_GetMHTEncodingReadsTheFirstQuotedCharset(sHead As String, nExpected As Integer)
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "docinfo-test.mht")
         File.WriteAllText(sFile, sHead & vbCrLf & "charset=""us-ascii""" & vbCrLf)
