@@ -18,7 +18,12 @@ fi
 passed=0 failed=0
 for t in 001_DocInfoNET/Tests/$out/DocInfoNET.Tests.dll 002_ABCHelper/Tests/$out/ABCHelper.Tests.dll 003_TaskLauncher/Tests/$out/TaskLauncher.Tests.dll; do
   xml=$(mktemp)
-  mono "$runner" "$t" -noshadow -xml "$xml"
+  # Mono's runner now and then hangs after the tests, while it unloads their domain and before it
+  # writes the results: such a run is ended and run again.
+  for try in 1 2 3; do
+    timeout -k 10 300 mono "$runner" "$t" -noshadow -xml "$xml" && break
+    [ $? -eq 124 ] || break
+  done
   p=$(grep -o '<assembly [^>]*' "$xml" | grep -o ' passed="[0-9]*"' | grep -o '[0-9]*')
   f=$(grep -o '<assembly [^>]*' "$xml" | grep -o ' failed="[0-9]*"' | grep -o '[0-9]*')
   e=$(grep -o '<assembly [^>]*' "$xml" | grep -o ' errors="[0-9]*"' | grep -o '[0-9]*')
