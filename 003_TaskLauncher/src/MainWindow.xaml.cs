@@ -189,7 +189,7 @@ namespace TaskLauncher
             if (!jobIni.LoadFromString(job))
                 return Const.ERetcode.rc_InternalError;
 
-            var d = new DocInfoNET.IDocInfo.GetInfo_DataExchange((DocInfoNET.IDocInfo.GetInfo_DataExchange)null);
+            var d = new DocInfoNET.IDocInfo.GetInfo_DataExchange(null);
 
             // Make query
             Const.ERetcode rc_if;
