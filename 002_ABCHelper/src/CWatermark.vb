@@ -30,7 +30,7 @@ Public Class CWatermark
             m_sImageFile = CCmdLineParser.StrToValue(FindStringVariable(buff, "ImageFile"), "")
             m_sURL = CCmdLineParser.StrToValue(FindStringVariable(buff, "URL"), "")
 
-            Dim sScaleMode As String
+            Dim sBGColor As String
             m_nScaleMode = Convert.ToInt32(CCmdLineParser.StrToValue(FindStringVariable(buff, "ScaleMode"), m_nScaleMode.ToString))
             'July 10, 2010 !!!Do NOT change order of below case statements!!!
             Select Case m_nScaleMode
@@ -47,11 +47,11 @@ Public Class CWatermark
                 m_nScalePicMode = 2
             End If
 
-            sScaleMode = FindStringVariable(buff, "BGColor")
+            sBGColor = FindStringVariable(buff, "BGColor")
             ' Background fill is switched on only when the key is present with a non-empty value.
-            If sScaleMode <> "" Then
+            If sBGColor <> "" Then
                 m_bFillBackground = True
-                m_nBGColor.String = CCmdLineParser.StrToValue(sScaleMode, m_nBGColor.String)
+                m_nBGColor.String = CCmdLineParser.StrToValue(sBGColor, m_nBGColor.String)
             End If
 
             m_nBGAlpha = Convert.ToInt32(CCmdLineParser.StrToValue(FindStringVariable(buff, "BGAlpha"), m_nBGAlpha.ToString))
