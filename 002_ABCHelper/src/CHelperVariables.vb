@@ -139,7 +139,7 @@ Public Class CHelperVariables
         Dim nMinSizeFirst As Integer = Math.Min(DefPaperSize.Width, DefPaperSize.Height)
         Dim nMaxSizeFirst As Integer = Math.Max(DefPaperSize.Width, DefPaperSize.Height)
         Dim nDiaFirst As Double = Math.Sqrt((nMinSizeFirst - nMinSize) * (nMinSizeFirst - nMinSize) + (nMaxSizeFirst - nMaxSize) * (nMaxSizeFirst - nMaxSize))
-        Dim bBestResolution As Boolean = False
+        Dim bLargerSizeFound As Boolean = False
 
         For Each ps As Printing.PaperSize In m_PaperSizes
             Dim nMinSizeOther As Integer = Math.Min(ps.Width, ps.Height)
@@ -151,7 +151,7 @@ Public Class CHelperVariables
             If (nMinSizeOther > nMinSize) And (nMaxSizeOther > nMaxSize) Then
                 DefPaperSize = ps
                 nDiaFirst = nDiaOther
-                bBestResolution = True
+                bLargerSizeFound = True
                 Exit For
             End If
 
@@ -165,7 +165,7 @@ Public Class CHelperVariables
         Dim nTolerance As Integer = GetPageFormatTolerance(nMinSize, nMaxSize)
         ' Runs only when some size is larger on both sides. A size within tolerance on both sides
         ' wins at once. Otherwise a larger size closer than the current pick replaces it.
-        If (bBestResolution) Then
+        If (bLargerSizeFound) Then
 
             For Each ps As Printing.PaperSize In m_PaperSizes
                 Dim nMinSizeSecond As Integer = Math.Min(ps.Width, ps.Height)
