@@ -78,14 +78,14 @@ Public Class CXPSPrint
 
             pgMin = CUtilites.Framework2Point(pgMin)
             pgMax = CUtilites.Framework2Point(pgMax)
-            Dim td As Object = System.Math.Abs(docMin - pgMin)
-            Dim sd As Object = System.Math.Abs(docMax - pgMax)
+            Dim curDiffMin As Object = System.Math.Abs(docMin - pgMin)
+            Dim curDiffMax As Object = System.Math.Abs(docMax - pgMax)
             ' A size replaces the current best only when both sides are strictly closer. Ties keep
             ' the earlier entry. For a 612x792 page, A4 (595x842, diffs 17 and 50) loses to Letter
             ' (612x792, diffs 0 and 0).
-            If (td < diffmin) And (sd < diffmax) Then
-                diffmin = td
-                diffmax = sd
+            If (curDiffMin < diffmin) And (curDiffMax < diffmax) Then
+                diffmin = curDiffMin
+                diffmax = curDiffMax
                 bestMatch = pms
             End If
         Next
@@ -245,10 +245,10 @@ Public Class CXPSPrint
                 If Not StampPageAnnotations(abcItem.m_abcDoc) Then m_Data.ErrorMsgToLog("CreatePreprocessedXPS(): StampPageAnnotations() failed on page " & abcItem.m_abcDoc.PageNumber.ToString)
             End If
 
-            Dim a As WebSupergoo.ABCpdf10.XRect = abcItem.m_abcDoc.CropBox
+            Dim rcCrop As WebSupergoo.ABCpdf10.XRect = abcItem.m_abcDoc.CropBox
 
-            Dim pwidth As Double = CUtilites.ABC2Point(a.Width)
-            Dim pheight As Double = CUtilites.ABC2Point(a.Height)
+            Dim pwidth As Double = CUtilites.ABC2Point(rcCrop.Width)
+            Dim pheight As Double = CUtilites.ABC2Point(rcCrop.Height)
 
             ' All metrics are in points and already take auto-rotation, scale mode and centering
             ' into account.
