@@ -38,10 +38,10 @@ Public Class CGDIRenderingWorker
         ' Uses the larger printer resolution. Below 72 it falls back to 300. A m_nPrintAsImage
         ' above 1 caps it: printer 600 with a value of 200 gives 200. A value of 1 selects PNG
         ' without a cap.
-        Dim dpi As Integer = CInt(CMath.Maximum(rps.nResolutionX, rps.nResolutionY))
+        Dim dpi As Integer = CMath.Maximum(rps.nResolutionX, rps.nResolutionY)
         If dpi < 72 Then dpi = 300
         If m_Data.m_cmdSet.m_nPrintAsImage > 1 Then
-            dpi = CInt(CMath.Minimum(m_Data.m_cmdSet.m_nPrintAsImage, dpi))
+            dpi = CMath.Minimum(m_Data.m_cmdSet.m_nPrintAsImage, dpi)
         End If
         abcItem.m_abcDoc.Rendering.DotsPerInch = dpi
         ' Rotation is applied by m_Transform at print time, not by the renderer.

@@ -155,8 +155,8 @@ Public Class CGDISTREAMPrint
         Dim LeftTopPoint As PointF = New PointF(RSrcRect.X, RSrcRect.Y)
         ' From here pageWidth and pageHeight are the output rectangle size that the rotation
         ' matrices use.
-        pageWidth = CSng(RSrcRect.Width)
-        pageHeight = CSng(RSrcRect.Height)
+        pageWidth = RSrcRect.Width
+        pageHeight = RSrcRect.Height
         Select Case rot
             Case 0.0
                 ' no rotation is needed
