@@ -338,14 +338,6 @@ Public Class CXPSPrint
         Return retXPS_Path
     End Function
 
-    '
-    ' 1. Define the PrintTicket:
-    '   a) call the proj-specific set door. for defined PrintTicket
-    '   b) different action could be called here, appending doc war used as example. 
-    ' 2. Determine if some post-process action could be routed by the printer.
-    ' 3. make selected post-process stuff and merge it with the current XPS;
-    ' 4. Repeate 2,3 until no post-process action requested
-
     Function DoWork(ByRef abcItem As CABCListItem, ByRef listOfPages As CListOfPages) As Int32
 
         ' Returns 0 on any failure. Otherwise it returns the number of pages multiplied by the
