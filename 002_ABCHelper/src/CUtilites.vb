@@ -45,9 +45,9 @@ Public Class CUtilites
     End Function
 
     ''' <summary>
-    ''' Convert fraget to point
+    ''' Convert framework units to point
     ''' </summary>
-    ''' <param name="src">value in fraget units</param>
+    ''' <param name="src">value in framework units</param>
     ''' <returns>value in points</returns>
     Public Shared Function Framework2Point(ByVal src As Double) As Double
         ' 96 framework units give 100.
