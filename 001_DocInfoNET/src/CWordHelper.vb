@@ -290,7 +290,6 @@ Public Class CWordHelper
 			nSec += 1
 		End While
 
-		' Part #1 of Macro & DDE hooks issue..'ShowSpellingErrors'
 		Try
 			wordDoc.ShowGrammaticalErrors = False
 			wordDoc.ShowSpellingErrors = False
