@@ -15,7 +15,7 @@ Public Class CWordHelper
 	Public Sub Dispose() Implements System.IDisposable.Dispose
 		If IsNothing(m_COMSrv) = False Then
 			Try
-				m_COMSrv.Quit(0)											' wdDoNotSaveChanges
+				m_COMSrv.Quit(Constants.wdDoNotSaveChanges)
 				CCOMHelper.ReleaseCOMServer(m_COMSrv)
 			Catch ex As Exception
 			End Try
@@ -137,8 +137,8 @@ Public Class CWordHelper
 			Dim nVersion As Integer = GetAppVersionInternal(appServer)
 
 			appServer.Visible = False
-			appServer.DisplayAlerts = 0									' wdAlertsNone
-			appServer.FeatureInstall = 0								' wdFeatureInstallNone
+			appServer.DisplayAlerts = Constants.wdAlertsNone
+			appServer.FeatureInstall = Constants.msoFeatureInstallNone
 			Dim appServer_Options As Object = appServer.Options
 			appServer_Options.WarnBeforeSavingPrintingSendingMarkup = False
 			appServer_Options.BackgroundSave = True
@@ -155,11 +155,11 @@ Public Class CWordHelper
 			appServer.AddIns.Unload(False)
 			' Value 3 is msoAutomationSecurityForceDisable, so macros in opened files do not
 			' run; auto macros are disabled as well.
-			appServer.AutomationSecurity = 3
+			appServer.AutomationSecurity = Constants.msoAutomationSecurityForceDisable
 			appServer.WordBasic.DisableAutoMacros(True)
 		Catch ex As Exception
 			Try
-				appServer.Quit(0)										' wdDoNotSaveChanges
+				appServer.Quit(Constants.wdDoNotSaveChanges)
 			Catch ex2 As Exception
 			End Try
 			CCOMHelper.ReleaseCOMServer(appServer)
@@ -179,13 +179,13 @@ Public Class CWordHelper
 
 		Select Case sEncoding
 			Case "utf-8"
-				Return 65001
+				Return Constants.msoEncodingUTF8
 			Case "koi8-r"
-				Return 20866
+				Return Constants.msoEncodingKOI8R
 			Case "us-ascii"
-				Return 20127
+				Return Constants.msoEncodingUSASCII
 			Case "windows-1252"
-				Return 1252
+				Return Constants.msoEncodingWestern
 		End Select
 
 		Return -1
@@ -277,7 +277,7 @@ Public Class CWordHelper
 			If nSec > nMaxWaitSec Then
 				Try
 					wordDoc.Saved = True
-					wordDoc.Close(0)										' wdDoNotSaveChanges
+					wordDoc.Close(Constants.wdDoNotSaveChanges)
 					Runtime.InteropServices.Marshal.FinalReleaseComObject(wordDoc)
 				Catch ex As Exception
 				End Try
@@ -309,7 +309,7 @@ Public Class CWordHelper
 		If CCOMHelper.ValidateObject(wordDoc) = True Then
 			Try
 				wordDoc.Saved = True
-				wordDoc.Close(0)											' wdDoNotSaveChanges
+				wordDoc.Close(Constants.wdDoNotSaveChanges)
 				Runtime.InteropServices.Marshal.FinalReleaseComObject(wordDoc)
 
 				' Collecting and waiting for finalizers releases leftover references to Word
@@ -333,7 +333,7 @@ Public Class CWordHelper
 			' Repaginating first makes the page statistic match the current layout.
 			wordDoc.Repaginate()
 			dataExchange.nPages = CCommon.CalculateTotalPagesQuantity( _
-			  CInt(wordDoc.ComputeStatistics(2)), dataExchange.sPagesRange)		' wdStatisticPages
+			  CInt(wordDoc.ComputeStatistics(Constants.wdStatisticPages)), dataExchange.sPagesRange)
 			nResultCode = ERetCode.rc_Ok
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(dataExchange.sLogFilePath, "CWordHelper::CalculateTotalPagesQuantity('" _
@@ -365,19 +365,19 @@ Public Class CWordHelper
 			Select Case dataExchange.outFileType
 				Case IDocInfo.EFileType.docx
 					' .DOCX (wdFormatDocumentDefault)
-					wordDoc.SaveAs(sOutFile, 16)
+					wordDoc.SaveAs(sOutFile, Constants.wdFormatDocumentDefault)
 					nResultCode = ERetCode.rc_Ok
 				Case IDocInfo.EFileType.pdf
 					' .PDF (wdExportFormatPDF)
-					wordDoc.ExportAsFixedFormat(sOutFile, 17, False, 0, 0, , , 0, True, True, 2, True, True, False)
+					wordDoc.ExportAsFixedFormat(sOutFile, Constants.wdExportFormatPDF, False, Constants.wdExportOptimizeForPrint, Constants.wdExportAllDocument, , , Constants.wdExportDocumentContent, True, True, Constants.wdExportCreateWordBookmarks, True, True, False)
 					nResultCode = ERetCode.rc_Ok
 				Case IDocInfo.EFileType.xps
 					' .XPS (wdExportFormatXPS)
-					wordDoc.ExportAsFixedFormat(sOutFile, 18, False, 0, 0, , , 0, True, True, 2, True, True, False)
+					wordDoc.ExportAsFixedFormat(sOutFile, Constants.wdExportFormatXPS, False, Constants.wdExportOptimizeForPrint, Constants.wdExportAllDocument, , , Constants.wdExportDocumentContent, True, True, Constants.wdExportCreateWordBookmarks, True, True, False)
 					nResultCode = ERetCode.rc_Ok
 				Case IDocInfo.EFileType.pdfa
 					' .PDF/A (wdExportFormatPDF, ISO 19005-1)
-					wordDoc.ExportAsFixedFormat(sOutFile, 17, False, 0, 0, , , 0, True, True, 2, True, True, True)
+					wordDoc.ExportAsFixedFormat(sOutFile, Constants.wdExportFormatPDF, False, Constants.wdExportOptimizeForPrint, Constants.wdExportAllDocument, , , Constants.wdExportDocumentContent, True, True, Constants.wdExportCreateWordBookmarks, True, True, True)
 					nResultCode = ERetCode.rc_Ok
 				Case Else
 					nResultCode = ERetCode.rc_UnsupportedFileType
@@ -402,7 +402,7 @@ Public Class CWordHelper
 			' .. quit and release the one that stopped answering, then try to create/configure it
 			If IsNothing(m_COMSrv) = False Then
 				Try
-					m_COMSrv.Quit(0)									' wdDoNotSaveChanges
+					m_COMSrv.Quit(Constants.wdDoNotSaveChanges)
 				Catch ex As Exception
 				End Try
 				CCOMHelper.ReleaseCOMServer(m_COMSrv)
