@@ -108,11 +108,11 @@ Public Class CExcelHelper
             appServer.DisplayAlerts = False
             appServer.EnableLargeOperationAlert = False
             appServer.AlertBeforeOverwriting = False
-            appServer.FeatureInstall = 0 ' msoFeatureInstallNone
+            appServer.FeatureInstall = Constants.msoFeatureInstallNone
             ' These two properties are set only for version 14 and later.
             If nAppVersion >= 14 Then
-                appServer.AutomationSecurity = 3 '<-- msoAutomationSecurityForceDisable, 
-                appServer.FileValidation = 1 '<-- enabled
+                appServer.AutomationSecurity = Constants.msoAutomationSecurityForceDisable
+                appServer.FileValidation = Constants.msoFileValidationSkip
             End If
         Catch ex As Exception
             ' A server that could not be configured is quit and released, so it is never reused.
@@ -231,11 +231,11 @@ Public Class CExcelHelper
             Dim nOfSheets As Integer = excelDoc.Worksheets.Count
             Select Case sExcelWorksheetName
                 ' Adds to the incoming nPages. The page range is applied to each sheet separately.
-                Case "*all*" 'том си има книги, но брои и страниците
+                Case Constants.exAllWorksheets 'том си има книги, но брои и страниците
                     For i = 1 To nOfSheets
                         dataExchange.nPages += CCommon.CalculateTotalPagesQuantity(excelDoc.Worksheets(i).PageSetup.Pages.Count, dataExchange.sPagesRange)
                     Next
-                Case "*default*"
+                Case Constants.exDafaultWorksheet
                     dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(excelDoc.ActiveSheet.PageSetup.Pages.Count, dataExchange.sPagesRange)
                 Case Else
                     ' The name match ignores case. If no sheet matches, nPages is left unchanged
@@ -269,15 +269,15 @@ Public Class CExcelHelper
         Try
             Select Case dataExchange.outFileType
                 Case IDocInfo.EFileType.xlsx 'XLSX
-                    excelDoc.SaveAs(sOutFile, 51) '  FileFormat:=xlOpenXMLWorkbook
+                    excelDoc.SaveAs(sOutFile, Constants.xlTypeXLSX) '  FileFormat:=xlOpenXMLWorkbook
                     rc = ERetCode.rc_Ok
                 Case IDocInfo.EFileType.pdf
                     ' Arguments are standard quality, document properties included, print areas
                     ' honored and no opening after publishing.
-                    excelDoc.ExportAsFixedFormat(0, sOutFile, 0, True, False, , , False) '<--xlTypePDF
+                    excelDoc.ExportAsFixedFormat(Constants.xlTypePDF, sOutFile, Constants.xlQualityStandard, True, False, , , False)
                     rc = ERetCode.rc_Ok
                 Case IDocInfo.EFileType.xps
-                    excelDoc.ExportAsFixedFormat(1, sOutFile, 0, True, False, , , False) '<--xlTypeXPS
+                    excelDoc.ExportAsFixedFormat(Constants.xlTypeXPS, sOutFile, Constants.xlQualityStandard, True, False, , , False)
                     rc = ERetCode.rc_Ok
                 Case Else
                     rc = ERetCode.rc_UnsupportedFileType
