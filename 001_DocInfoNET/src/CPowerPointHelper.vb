@@ -39,7 +39,7 @@ Public Class CPowerPointHelper
             Try
                 ' The failure from setting Visible is swallowed on purpose. ShowWindow with 0
                 ' (SW_HIDE) is what actually hides the window.
-                appServer.Visible = 0
+                appServer.Visible = Constants.msoFalse
             Catch ex As System.Exception
             End Try
             'this is a trick who fakes PowerPoint.
@@ -62,11 +62,11 @@ Public Class CPowerPointHelper
 
         Try
             ' 1 is ppAlertsNone, so no dialog can block automation.
-            appServer.DisplayAlerts = 1
+            appServer.DisplayAlerts = Constants.ppAlertsNone
             ' 0 stops on-demand feature installation.
-            appServer.FeatureInstall = 0
+            appServer.FeatureInstall = Constants.msoFeatureInstallNone
             ' 3 forces macros off in opened files.
-            appServer.AutomationSecurity = 3
+            appServer.AutomationSecurity = Constants.msoAutomationSecurityForceDisable
             appServer.DisplayDocumentInformationPanel = False
 
             HideMainWindow(appServer)
@@ -108,7 +108,7 @@ Public Class CPowerPointHelper
         Try
             ' The arguments are ReadOnly, Untitled and WithWindow, all false, so no document
             ' window is opened.
-            pptDoc = m_COMSrv.Presentations.Open(sFile, 0, 0, 0)
+            pptDoc = m_COMSrv.Presentations.Open(sFile, Constants.msoFalse, Constants.msoFalse, Constants.msoFalse)
             If Not (CCOMHelper.ValidateObject(pptDoc)) Then Return ERetCode.rc_FileLoadingFailed
         Catch exp As System.Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "m_COMSrv.Presentations.Open('" + sFile + "') throws an exception: '" + exp.Message + "'")
@@ -123,7 +123,7 @@ Public Class CPowerPointHelper
         If CCOMHelper.ValidateObject(pptDoc) Then
             Try
                 ' Marking the document saved lets Close discard changes without a save prompt.
-                pptDoc.Saved = -1
+                pptDoc.Saved = Constants.msoTrue
                 pptDoc.Close()
                 ' The final release plus a forced collection drops every runtime wrapper, so the
                 ' document does not stay open inside PowerPoint.
@@ -207,15 +207,15 @@ Public Class CPowerPointHelper
                 Case IDocInfo.EFileType.pdf
                     ' Format 2 is PDF and intent 2 is print quality. The -1 includes hidden
                     ' slides, and range type 4 uses the slide range from printOptions.
-                    pptDoc.ExportAsFixedFormat(sOutFile, 2, 2, 0, , Constants.PpPrintOutputType.ppPrintOutputSlides, -1, printOptions, 4, , , , , , False, )
+                    pptDoc.ExportAsFixedFormat(sOutFile, Constants.ppFixedFormatTypePDF, Constants.ppFixedFormatIntentPrint, Constants.msoFalse, , Constants.PpPrintOutputType.ppPrintOutputSlides, Constants.msoTrue, printOptions, Constants.ppPrintSlideRange, , , , , , False, )
                     rc = ERetCode.rc_Ok
                 Case IDocInfo.EFileType.pdfa
                     ' Same as PDF, but UseISO19005_1 is True, which produces PDF/A.
-                    pptDoc.ExportAsFixedFormat(sOutFile, 2, 2, 0, , Constants.PpPrintOutputType.ppPrintOutputSlides, -1, printOptions, 4, , , , , , True, )
+                    pptDoc.ExportAsFixedFormat(sOutFile, Constants.ppFixedFormatTypePDF, Constants.ppFixedFormatIntentPrint, Constants.msoFalse, , Constants.PpPrintOutputType.ppPrintOutputSlides, Constants.msoTrue, printOptions, Constants.ppPrintSlideRange, , , , , , True, )
                     rc = ERetCode.rc_Ok
                 Case IDocInfo.EFileType.xps
                     ' Format 1 is XPS.
-                    pptDoc.ExportAsFixedFormat(sOutFile, 1, 2, 0, , Constants.PpPrintOutputType.ppPrintOutputSlides, -1, printOptions, 4, , , , , , False, )
+                    pptDoc.ExportAsFixedFormat(sOutFile, Constants.ppFixedFormatTypeXPS, Constants.ppFixedFormatIntentPrint, Constants.msoFalse, , Constants.PpPrintOutputType.ppPrintOutputSlides, Constants.msoTrue, printOptions, Constants.ppPrintSlideRange, , , , , , False, )
                     rc = ERetCode.rc_Ok
                 Case Else : rc = ERetCode.rc_UnsupportedFileType
             End Select
