@@ -20,7 +20,7 @@ Public Class CGDIImageHelper
     ''' </summary>
     Shared Function IsColorBitmap(bmp As Bitmap) As Boolean
         Dim bIsColor As Boolean = False
-        Dim _Rec As New Rectangle(New Point(0, 0), New Size(CType(bmp.Width, Integer), CType(bmp.Height, Integer)))
+        Dim _Rec As New Rectangle(New Point(0, 0), New Size(bmp.Width, bmp.Height))
         Dim _PixelFormat As Imaging.PixelFormat = Imaging.PixelFormat.Format24bppRgb
         Dim _BmData As New Imaging.BitmapData
         bmp.LockBits(_Rec, Imaging.ImageLockMode.ReadOnly, _PixelFormat, _BmData)

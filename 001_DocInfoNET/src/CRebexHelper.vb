@@ -196,8 +196,8 @@ Public Class CRebexHelper
             If Not IsNothing(rebexMailDoc.Date) Then
                 ' Converted to local time; both parts use the current culture's formats.
                 Dim dt As DateTime = rebexMailDoc.Date.LocalTime
-                Dim sent_s As String = CType(dt, DateTime).ToLongDateString() & _
-                    ", " & CType(dt, DateTime).ToShortTimeString()
+                Dim sent_s As String = dt.ToLongDateString() & _
+                    ", " & dt.ToShortTimeString()
                 If sent_s.Length > 0 Then
                     sHeaderText = sHeaderText & "Sent: " & sent_s & vbCrLf
                 End If
