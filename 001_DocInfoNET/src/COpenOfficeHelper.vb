@@ -179,13 +179,13 @@ LError:
         End If
         ' Counting works on a copy, so the caller's sFile still names the original document;
         ' only nPages is copied back.
-        Dim ngd As New IDocInfo.GetInfo_DataExchange(dataExchange)
-        ngd.sFile = sPDFFile
-        retCode = m_ABCHelper.CalculateTotalPagesQuantity(ngd)
+        Dim abcExchange As New IDocInfo.GetInfo_DataExchange(dataExchange)
+        abcExchange.sFile = sPDFFile
+        retCode = m_ABCHelper.CalculateTotalPagesQuantity(abcExchange)
         If retCode <> ERetCode.rc_Ok Then
             GoTo LError_2
         End If
-        dataExchange.nPages = ngd.nPages
+        dataExchange.nPages = abcExchange.nPages
 
         Return ERetCode.rc_Ok
 
