@@ -116,7 +116,7 @@ Public Class CGDIImageHelper
         nColorPages = 0
         nGrayPages = 0
 
-        Dim hasResults As New Hashtable()
+        Dim hsPageState As New Hashtable()
         Dim arrPagesList As New List(Of Integer)()
 
         Dim nPages = gdiImg.GetFrameCount(GetFrameDimensionID(gdiImg))
@@ -144,16 +144,16 @@ Public Class CGDIImageHelper
         For Each nPage In arrPagesList
             ' A Hashtable returns Nothing for a missing key, which marks a page not yet
             ' analysed.
-            If IsNothing(hasResults(nPage)) Then
+            If IsNothing(hsPageState(nPage)) Then
                 Dim bIsColor_ As Boolean = False
                 Dim nColorPageRetCode = CGDIImageHelper.IsPageColor(gdiImg, sFile, sFileExt, nPage, sLogFilePath, bIsColor_)
                 If nColorPageRetCode <> ERetCode.rc_Ok Then
                     Return nColorPageRetCode
                 Else
-                    hasResults.Add(nPage, bIsColor_)
+                    hsPageState.Add(nPage, bIsColor_)
                 End If
             End If
-            If CType(hasResults(nPage), Boolean) Then
+            If CType(hsPageState(nPage), Boolean) Then
                 nColorPages += 1
             Else
                 nGrayPages += 1
