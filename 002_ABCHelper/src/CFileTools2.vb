@@ -105,11 +105,11 @@ Public Class CFileTools2
 		If IsNothing(sSrcPath) Then
 			Return Nothing
 		End If
-		Dim nDotPos As Integer = sSrcPath.LastIndexOfAny({"\"c, "/"c})
-		If nDotPos < 0 Then
+		Dim nSlashPos As Integer = sSrcPath.LastIndexOfAny({"\"c, "/"c})
+		If nSlashPos < 0 Then
 			Return Nothing
 		End If
-		Return sSrcPath.Substring(0, nDotPos)
+		Return sSrcPath.Substring(0, nSlashPos)
 	End Function
 
 	Public Shared Function GetFileExt(ByRef sSrcPath As String) As String
@@ -155,25 +155,25 @@ Public Class CFileTools2
 	''' (1).jpg". With bCreateFile set, an empty file reserves the name.
 	''' </summary>
 	Public Shared Function CreateUnicueFileName(ByRef sSrcPath As String, Optional bCreateFile As Boolean = True) As String
-        Dim m_sFileDir As String = GetFileDirectory(sSrcPath)
+        Dim sFileDir As String = GetFileDirectory(sSrcPath)
 		Dim sFileExt As String = GetFileExt(sSrcPath)
 		Dim sFileName As String = GetFileName(sSrcPath)
 
-		CreateFolder(m_sFileDir)
+		CreateFolder(sFileDir)
 
-		Dim nFileNameMaxLen As Integer = m_nMaxPathLen - (m_sFileDir.Length + 1 + sFileExt.Length)
+		Dim nFileNameMaxLen As Integer = m_nMaxPathLen - (sFileDir.Length + 1 + sFileExt.Length)
 		' Throws when the directory plus the extension leave no room for the name.
 		If nFileNameMaxLen < 1 Then
-			Throw New Exception("CreateUnicueFileName() is unable to create file in folder '" & m_sFileDir & "'. Full path length is more than 259 characters!")
+			Throw New Exception("CreateUnicueFileName() is unable to create file in folder '" & sFileDir & "'. Full path length is more than 259 characters!")
 		End If
-		Dim s As String = CombinePath(m_sFileDir, sFileName.Substring(0, CMath.Minimum(sFileName.Length, nFileNameMaxLen)) + sFileExt)
+		Dim s As String = CombinePath(sFileDir, sFileName.Substring(0, CMath.Minimum(sFileName.Length, nFileNameMaxLen)) + sFileExt)
 		Dim nCounter As Integer = 1
 		While IsFileExists(s)
 			Dim sCount As String = " (" + nCounter.ToString + ")"
 			' The limit is recomputed on each pass because " (10)" is one character longer than "
 			' (9)".
-			nFileNameMaxLen = m_nMaxPathLen - (m_sFileDir.Length + 1 + sCount.Length + sFileExt.Length)
-			s = CombinePath(m_sFileDir, sFileName.Substring(0, CMath.Minimum(sFileName.Length, nFileNameMaxLen)) + sCount + sFileExt)
+			nFileNameMaxLen = m_nMaxPathLen - (sFileDir.Length + 1 + sCount.Length + sFileExt.Length)
+			s = CombinePath(sFileDir, sFileName.Substring(0, CMath.Minimum(sFileName.Length, nFileNameMaxLen)) + sCount + sFileExt)
 			nCounter += 1
 		End While
 
