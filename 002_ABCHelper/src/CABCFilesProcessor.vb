@@ -101,7 +101,7 @@ Public Class CABCFilesProcessor
         ' A tray value of -2 with a print document present means per-page source mode. In any
         ' other case the whole file is one list item that shares abcDoc, so False is returned and
         ' the caller keeps it alive.
-        If ((m_Data.m_cmdSet.m_nPaperSourceTray <> -2) Or IsNothing(m_Data.m_hlpVars.m_PD)) Then
+        If ((m_Data.m_cmdSet.m_nPaperSourceTray <> ESpecPaperSourceId.spsChoosePaperSourceByDocPageSize) Or IsNothing(m_Data.m_hlpVars.m_PD)) Then
             ' We need to process each document page as separate document
             ' only in case of PERPAGESOURCE mode; otherwise each document file
             ' will be processed as single document

@@ -330,7 +330,7 @@ Public Class CCMDSettings
         m_bFlattenPage = cmdParser.GetBooleanFeatureValue("-flatten", False)
 
         ' The default when -tray is absent is -2.
-        m_nPaperSourceTray = cmdParser.GetIntegerFeatureValue("-tray", -2)
+        m_nPaperSourceTray = cmdParser.GetIntegerFeatureValue("-tray", ESpecPaperSourceId.spsChoosePaperSourceByDocPageSize)
 
         ' Unknown or missing formats fall back to Pdf. "tif" and "tiff", and "jpg" and "jpeg", are
         ' accepted as synonyms.
