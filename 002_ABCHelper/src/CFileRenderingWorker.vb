@@ -61,7 +61,7 @@ Public Class CFileRenderingWorker
 			abcItem.m_abcDoc.SetInfo(0, "RenderTextAsText", "1")
 		End If
 		If m_Data.m_cmdSet.m_bFlattenPage Then
-            Dim doc As Page = abcItem.m_abcDoc.ObjectSoup(abcItem.m_abcDoc.Page)
+            Dim oPage As Page = abcItem.m_abcDoc.ObjectSoup(abcItem.m_abcDoc.Page)
             Dim flatterer As New FlattenTransparencyOperation
 			' Flattening uses the same DPI as the rendering.
 			flatterer.DotsPerInch = abcItem.m_abcDoc.Rendering.DotsPerInch
@@ -70,7 +70,7 @@ Public Class CFileRenderingWorker
 			Else
 				flatterer.ColorSpace = m_Data.m_cmdSet.m_nCS
 			End If
-			flatterer.Flatten(doc)
+			flatterer.Flatten(oPage)
 		End If
 
 		m_renderedPageData = New CRenderedPageData
@@ -136,8 +136,7 @@ Public Class CFileRenderingWorker
 				' The smaller ratio wins so the image fits inside the box. For example, 800x800 on
 				' 1600x1200 gives min(0.5, 0.667) = 0.5, which is 800x600.
 				If m_Data.m_cmdSet.m_bKeepProportins Then
-                    Dim fHeigt_PropH = nHeight / srcBmp.Height
-                    Dim scaleF = CMath.Minimum((nWidth / srcBmp.Width), fHeigt_PropH)
+                    Dim scaleF = CMath.Minimum((nWidth / srcBmp.Width), (nHeight / srcBmp.Height))
 					nHeight = scaleF * srcBmp.Height
 					nWidth = scaleF * srcBmp.Width
 				End If
