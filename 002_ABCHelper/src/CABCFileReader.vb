@@ -21,8 +21,8 @@ Public Class CABCFileReader
         Dim RetDoc As WebSupergoo.ABCpdf10.Doc = Nothing
         ' Dispatch is by lower-cased extension only. Anything not listed, including PDF, goes
         ' through the password loop.
-        Dim sAddInfo As String = CFileTools2.GetFileExt(sFile).ToLower
-        Select Case sAddInfo
+        Dim sFileExt As String = CFileTools2.GetFileExt(sFile).ToLower
+        Select Case sFileExt
             Case ".htm", ".html", ".mht", ".mhtml"
                 RetDoc = LoadHTML(sFile, 0)
             Case ".psd", ".pdd", ".emf", ".wmf", ".png", ".gif", ".tif", ".tiff", ".bmp", ".swf", ".jpg", ".jpeg", ".jpe"
@@ -44,7 +44,7 @@ Public Class CABCFileReader
                 img.Clear()
                 img.Dispose()
             Case ".zpl"
-                Dim TmpDoc As String = Nothing
+                Dim sTmpPdfFile As String = Nothing
                 Using smSource As IO.StreamReader = New IO.StreamReader(sFile, System.Text.Encoding.UTF8)
                     Dim Postdata As Byte() = System.Text.Encoding.UTF8.GetBytes(smSource.ReadToEnd())
                     ' The label code is posted over HTTP to an external rendering service, and the
@@ -61,8 +61,8 @@ Public Class CABCFileReader
                     Try
                         Dim response As IO.Stream = DirectCast(request.GetResponse(), Net.HttpWebResponse).GetResponseStream()
                         Dim sTmpPath As String = CFileTools2.CombinePath(m_Data.m_hlpVars.m_sHelperFolder, CFileTools2.GetFileName(sFile) & ".pdf")
-                        TmpDoc = CFileTools2.CreateUnicueFileName(sTmpPath, False)
-                        Dim FileStream As IO.Stream = IO.File.Create(TmpDoc)
+                        sTmpPdfFile = CFileTools2.CreateUnicueFileName(sTmpPath, False)
+                        Dim FileStream As IO.Stream = IO.File.Create(sTmpPdfFile)
                         response.CopyTo(FileStream)
                         response.Close()
                         FileStream.Close()
@@ -71,7 +71,7 @@ Public Class CABCFileReader
                     End Try
                 End Using
                 Dim xr As New WebSupergoo.ABCpdf10.XReadOptions()
-                RetDoc = LoadDoc(TmpDoc, xr)
+                RetDoc = LoadDoc(sTmpPdfFile, xr)
             Case ".txt", ".php", ".vbs", ".vb", ".cmd", ".bat", ".cpp", ".h", ".java"
                 Dim sSource As String
                 Dim sHtml As String
