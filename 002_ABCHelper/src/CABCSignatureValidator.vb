@@ -7,11 +7,11 @@ Public Class CABCSignatureValidator
         passed
         failed
     End Enum
-    Public Sub LoadCertificates(ByRef sertcSollection As System.Security.Cryptography.X509Certificates.X509Certificate2Collection, ByVal storeN As System.Security.Cryptography.X509Certificates.StoreName, ByVal location As System.Security.Cryptography.X509Certificates.StoreLocation)
+    Public Sub LoadCertificates(ByRef certsCollection As System.Security.Cryptography.X509Certificates.X509Certificate2Collection, ByVal storeN As System.Security.Cryptography.X509Certificates.StoreName, ByVal location As System.Security.Cryptography.X509Certificates.StoreLocation)
         ' The collection is passed ByRef so the first call can create it and later calls append to
         ' it.
-        If IsNothing(sertcSollection) Then
-            sertcSollection = New System.Security.Cryptography.X509Certificates.X509Certificate2Collection()
+        If IsNothing(certsCollection) Then
+            certsCollection = New System.Security.Cryptography.X509Certificates.X509Certificate2Collection()
         End If
         ' Any failure opening or reading a store is swallowed. Certificates added before the
         ' failure stay in the collection.
@@ -20,16 +20,16 @@ Public Class CABCSignatureValidator
             store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadOnly)
 
             For Each certificate As System.Security.Cryptography.X509Certificates.X509Certificate2 In store.Certificates.OfType(Of System.Security.Cryptography.X509Certificates.X509Certificate2)()
-                If Not IsNothing(certificate) Then sertcSollection.Add(certificate)
+                If Not IsNothing(certificate) Then certsCollection.Add(certificate)
             Next certificate
             store.Close()
         Catch exStoreCerts As Exception
         End Try
     End Sub
 
-    Public Sub LoadCertificates(ByRef sertcSollection As System.Security.Cryptography.X509Certificates.X509Certificate2Collection, ByVal sCertsFolderPath As String)
-        If IsNothing(sertcSollection) Then
-            sertcSollection = New System.Security.Cryptography.X509Certificates.X509Certificate2Collection()
+    Public Sub LoadCertificates(ByRef certsCollection As System.Security.Cryptography.X509Certificates.X509Certificate2Collection, ByVal sCertsFolderPath As String)
+        If IsNothing(certsCollection) Then
+            certsCollection = New System.Security.Cryptography.X509Certificates.X509Certificate2Collection()
         End If
         Try
             ' An empty path skips the folder. A Nothing path throws, and the error is swallowed.
@@ -40,7 +40,7 @@ Public Class CABCSignatureValidator
                 CFileTools2.AppendDirToList(certFilesList, sCertsFolderPath, "*.cer", True)
                 For Each strCerrPath As String In certFilesList
                     Dim certificate As System.Security.Cryptography.X509Certificates.X509Certificate2 = New System.Security.Cryptography.X509Certificates.X509Certificate2(strCerrPath)
-                    sertcSollection.Add(certificate)
+                    certsCollection.Add(certificate)
                 Next strCerrPath
             End If
         Catch excertFile As Exception
@@ -100,14 +100,14 @@ Public Class CABCSignatureValidator
             End Using
             ' Converts the image size to points as pixels * 72 / DPI and fits it into the
             ' signature's rectangle.
-            Dim GoodSigRect As WebSupergoo.ABCpdf10.XRect = WebSupergoo.ABCpdf10.XRect.FromLbwh(0, 0, img.Width * 72 / img.HRes, img.Height * 72 / img.VRes)
-            GoodSigRect.FitIn(theSign.Rect)
-            abcDoc.Rect.SetRect(GoodSigRect)
+            Dim SigImageRect As WebSupergoo.ABCpdf10.XRect = WebSupergoo.ABCpdf10.XRect.FromLbwh(0, 0, img.Width * 72 / img.HRes, img.Height * 72 / img.VRes)
+            SigImageRect.FitIn(theSign.Rect)
+            abcDoc.Rect.SetRect(SigImageRect)
             abcDoc.AddImageObject(img, True)
             If ESignStatus.failed = nSignStatus Then
                 ' Colour and italic state are saved and restored, so later drawing on abcDoc is
                 ' unaffected.
-                Dim strRed As String = abcDoc.Color.String
+                Dim strPrevColor As String = abcDoc.Color.String
                 Dim bItalic As Boolean = abcDoc.TextStyle.Italic
                 abcDoc.Rect.SetRect(theSign.Rect)
                 abcDoc.FontSize = 12
@@ -115,7 +115,7 @@ Public Class CABCSignatureValidator
                 abcDoc.Rect.Top -= abcDoc.Rect.Height + abcDoc.FontSize
                 abcDoc.Color.String = "255 0 0"
                 abcDoc.AddText(sCertProblem)
-                abcDoc.Color.String = strRed
+                abcDoc.Color.String = strPrevColor
                 abcDoc.TextStyle.Italic = bItalic
             End If
             ' The drawing rect is reset to the full page for later additions.
@@ -140,15 +140,15 @@ Public Class CABCSignatureValidator
 
     Public Sub ValidateSignatures(ByVal abcDoc As WebSupergoo.ABCpdf10.Doc, ByVal data As CABCHelperData)
         Try
-            Dim sertcSollection As System.Security.Cryptography.X509Certificates.X509Certificate2Collection = Nothing
+            Dim certsCollection As System.Security.Cryptography.X509Certificates.X509Certificate2Collection = Nothing
             ' Machine and user TrustedPublisher and TrustedPeople stores, plus the configured
             ' folder, are merged into one collection. A certificate found in several stores is
             ' added once per store.
-            LoadCertificates(sertcSollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
-            LoadCertificates(sertcSollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPeople, System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
-            LoadCertificates(sertcSollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
-            LoadCertificates(sertcSollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPeople, System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
-            LoadCertificates(sertcSollection, data.m_cmdSet.m_sCertsFolderPath)
+            LoadCertificates(certsCollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
+            LoadCertificates(certsCollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPeople, System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
+            LoadCertificates(certsCollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPublisher, System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
+            LoadCertificates(certsCollection, System.Security.Cryptography.X509Certificates.StoreName.TrustedPeople, System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
+            LoadCertificates(certsCollection, data.m_cmdSet.m_sCertsFolderPath)
             ' Any exception outside Validate ends the loop for the remaining fields and is only
             ' logged.
             For Each fld As WebSupergoo.ABCpdf10.Objects.Field In abcDoc.Form.Fields
@@ -158,10 +158,10 @@ Public Class CABCSignatureValidator
                     ' Unsupported signature types are skipped and get no stamp.
                     If IsSupportedSignType(abcDoc, theSign) Then
                         Try
-                            If IsNothing(sertcSollection) Then
+                            If IsNothing(certsCollection) Then
                                 bIsValidated = theSign.Validate()
                             Else
-                                bIsValidated = theSign.Validate(sertcSollection)
+                                bIsValidated = theSign.Validate(certsCollection)
                             End If
                         Catch exSignValidation As Exception
                             data.SpannedMsgToLog("theSign.Validate(sertcSollection) exception: " & exSignValidation.Message)
