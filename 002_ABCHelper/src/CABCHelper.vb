@@ -126,17 +126,16 @@ Public Class CABCHelper
 			Dim sFiles As New Generic.List(Of String)
 
 			If sFile.StartsWith("@") Then
-				Dim sPAF As String = sFile.TrimStart("@"c)
+				Dim sListFile As String = sFile.TrimStart("@"c)
 				' A missing list file is only logged here. Opening it below then throws, and
 				' processing stops in the Catch.
-				If Not CFileTools2.IsFileExists(sPAF) Then
-					m_Data.ErrorMsgToLog("ProcessFile('" & sFile & "') failed! File '" & sPAF & "' not found")
+				If Not CFileTools2.IsFileExists(sListFile) Then
+					m_Data.ErrorMsgToLog("ProcessFile('" & sFile & "') failed! File '" & sListFile & "' not found")
 				End If
-				Using sr As IO.StreamReader = New IO.StreamReader(sPAF, CCommon.GetFileEncoding(sPAF))
+				Using sr As IO.StreamReader = New IO.StreamReader(sListFile, CCommon.GetFileEncoding(sListFile))
 					While sr.Peek() >= 0
-						Dim s As String = sr.ReadLine
 						' Every line is added as read, including empty ones.
-						sFiles.Add(s)
+						sFiles.Add(sr.ReadLine)
 					End While
 				End Using
 			Else
