@@ -91,7 +91,7 @@ Public Class CCommon
 
         sb.Append("<html><head><meta charset=""UTF-8""></head><body><pre>")
 
-        Dim nSpaceCount As Integer = 0
+        Dim nLineLength As Integer = 0
         For Each c As Char In s
             Select Case c
                 Case "<"c
@@ -108,9 +108,9 @@ Public Class CCommon
                     ' Counts every character since the last CR, not only spaces. Once more than 85
                     ' have passed, the next space becomes a CR, so long lines wrap at a word
                     ' boundary inside the pre block. Only CR resets the count; LF does not.
-                    If nSpaceCount > 85 Then
-                        sb.Append(Convert.ToChar(13))
-                        nSpaceCount = 0
+                    If nLineLength > 85 Then
+                        sb.Append(ControlChars.Cr)
+                        nLineLength = 0
                     Else
                         sb.Append(" ")
                     End If
@@ -125,10 +125,10 @@ Public Class CCommon
                         sb.Append(c)
                     End If
             End Select
-            If c <> Convert.ToChar(13) Then
-                nSpaceCount += 1
+            If c <> ControlChars.Cr Then
+                nLineLength += 1
             Else
-                nSpaceCount = 0
+                nLineLength = 0
             End If
         Next
 
