@@ -345,7 +345,6 @@ Public Class CABCConverter
             If e.Successful Then
                 Dim img As PixMap = TryCast(e.Object, PixMap)
                 If Not IsNothing(img) Then
-                    Dim nSrcColorSpaceType As Integer = e.Tag
                     ' The image is recompressed according to its original compression: type 5
                     ' becomes JPEG at quality 75, type 6 becomes JPX at 30, and anything else uses
                     ' the default compression.
