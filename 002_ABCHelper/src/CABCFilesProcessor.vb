@@ -41,10 +41,10 @@ Public Class CABCFilesProcessor
             End If
             ' This clips to the existing pages. For example, 8-15 on 10 pages gives 8..10, and a
             ' range entirely outside gives no pages.
-            Dim curRange2 As CRange = curRange.IntersectionWith(New CRange(1, abcDoc.PageCount))
-            If Not IsNothing(curRange2) Then
+            Dim clippedRange As CRange = curRange.IntersectionWith(New CRange(1, abcDoc.PageCount))
+            If Not IsNothing(clippedRange) Then
                 ' Overlapping ranges add the same page again, and ranges keep their given order.
-                For n As Integer = curRange2.m_nFirst To curRange2.m_nLast
+                For n As Integer = clippedRange.m_nFirst To clippedRange.m_nLast
                     listOfPages.Add(n)
                 Next
             End If
