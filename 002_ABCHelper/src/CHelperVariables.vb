@@ -33,7 +33,7 @@ Public Class CHelperVariables
     ' Последняя ошибка
     Public m_nErrorCode As iRetcode = iRetcode.irc_Uncknown
 
-    ' Access to WMI
+    ' Watermark image object ids by image file
     Public m_WMObjectsTable As Hashtable = Nothing
 
 	' Количество страниц в документе
