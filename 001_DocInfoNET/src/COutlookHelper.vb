@@ -68,9 +68,7 @@ Public Class COutlookHelper
         If Not CCOMHelper.ValidateObject(mailItem) Then Exit Sub
         Try
             mailItem.Close(Constants.olDiscard)
-            Runtime.InteropServices.Marshal.FinalReleaseComObject(mailItem)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
+            CCOMHelper.ReleaseCOMServer(mailItem)
             mailItem = Nothing
         Catch ex As Exception
         End Try

@@ -66,9 +66,7 @@ Public Class CProjectHelper
         If Not CCOMHelper.ValidateObject(projDoc) Then Exit Sub
         Try
             m_COMSrv.FileCloseEx(Constants.projDoNotSave)
-            Runtime.InteropServices.Marshal.FinalReleaseComObject(projDoc)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
+            CCOMHelper.ReleaseCOMServer(projDoc)
             projDoc = Nothing
         Catch ex As Exception
         End Try

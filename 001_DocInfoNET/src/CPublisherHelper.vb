@@ -58,9 +58,7 @@ Public Class CPublisherHelper
         If Not CCOMHelper.ValidateObject(pubDoc) Then Exit Sub
         Try
             pubDoc.Close()
-            Runtime.InteropServices.Marshal.FinalReleaseComObject(pubDoc)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
+            CCOMHelper.ReleaseCOMServer(pubDoc)
             pubDoc = Nothing
         Catch ex As Exception
         End Try

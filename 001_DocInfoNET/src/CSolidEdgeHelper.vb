@@ -61,9 +61,7 @@ Public Class CSolidEdgeHelper
         If Not CCOMHelper.ValidateObject(seDoc) Then Exit Sub
         Try
             seDoc.Close()
-            Runtime.InteropServices.Marshal.FinalReleaseComObject(seDoc)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
+            CCOMHelper.ReleaseCOMServer(seDoc)
             seDoc = Nothing
         Catch ex As Exception
         End Try

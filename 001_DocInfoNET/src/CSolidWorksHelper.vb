@@ -63,9 +63,7 @@ Public Class CSolidWorksHelper
         If Not CCOMHelper.ValidateObject(swDoc) Then Exit Sub
         Try
             m_COMSrv.CloseDoc(swDoc.GetTitle())
-            Runtime.InteropServices.Marshal.FinalReleaseComObject(swDoc)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
+            CCOMHelper.ReleaseCOMServer(swDoc)
             swDoc = Nothing
         Catch ex As Exception
         End Try

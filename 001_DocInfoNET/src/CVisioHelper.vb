@@ -57,9 +57,7 @@ Public Class CVisioHelper
         If Not CCOMHelper.ValidateObject(visDoc) Then Exit Sub
         Try
             visDoc.Close()
-            Runtime.InteropServices.Marshal.FinalReleaseComObject(visDoc)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
+            CCOMHelper.ReleaseCOMServer(visDoc)
             visDoc = Nothing
         Catch ex As Exception
         End Try
